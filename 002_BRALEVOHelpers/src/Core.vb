@@ -660,6 +660,7 @@ Public Module Core
     ''' Returns the first row of the DataTable or nothing if DataTable is null or Row count is 0
     ''' </summary>
     ''' <param name="dt">Data Table</param>
+    <System.Runtime.CompilerServices.Extension>
     Public Function FirstOrNothing(dt As DataTable) As DataRow
         If dt Is Nothing Then Return Nothing
         If dt.Rows.Count > 0 Then
@@ -934,6 +935,7 @@ Public Module Core
         End Using
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function ReplaceString(ByVal str As String, ByVal oldValue As String, ByVal newValue As String, ByVal comparison As StringComparison) As String
         Dim sb As New System.Text.StringBuilder()
         Dim previousIndex As Integer = 0
@@ -1021,5 +1023,57 @@ Public Module Core
         End If
 
         Return Guid.TryParse(s, result)
+    End Function
+
+    ''' <summary>
+    ''' Linear scan. The = comparison follows Option Compare and is case-sensitive under the
+    ''' default Binary.
+    ''' </summary>
+    Public Function ContainsColumn(ByVal reader As System.Data.IDataReader, ByVal columnName As String) As Boolean
+        For i As Integer = 0 To reader.FieldCount - 1
+            If reader.GetName(i) = columnName Then
+                Return True
+            End If
+        Next
+        Return False
+    End Function
+    ''' <summary>
+    ''' The HTML that the control renders, as a string.
+    ''' </summary>
+    Public Function RenderControl(ByVal ctrl As System.Web.UI.Control) As String
+        Using sw As New StringWriter(), writer As New System.Web.UI.HtmlTextWriter(sw)
+            ctrl.RenderControl(writer)
+            Return sw.ToString()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The first control under root (root included, depth first) whose server ID is id, or Nothing.
+    ''' </summary>
+    Public Function FindControlRecursiveServerID(ByVal root As System.Web.UI.Control, ByVal id As String) As System.Web.UI.Control
+        Return FindControlRecursiveBy(root, Function(c) c.ID = id)
+    End Function
+
+    <System.Runtime.CompilerServices.Extension>
+    Public Function FindControlRecursive(ByVal root As System.Web.UI.Control, ByVal id As String) As System.Web.UI.Control
+        Return FindControlRecursiveServerID(root, id)
+    End Function
+
+    ''' <summary>
+    ''' The first control under root (root included, depth first) whose ClientID is clientID, or Nothing.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
+    Public Function FindControlRecursiveClientID(ByVal root As System.Web.UI.Control, ByVal clientID As String) As System.Web.UI.Control
+        Return FindControlRecursiveBy(root, Function(c) c.ClientID = clientID)
+    End Function
+
+    Private Function FindControlRecursiveBy(ByVal root As System.Web.UI.Control, ByVal match As Func(Of System.Web.UI.Control, Boolean)) As System.Web.UI.Control
+        If root Is Nothing Then Return Nothing
+        If match(root) Then Return root
+        For Each child As System.Web.UI.Control In root.Controls
+            Dim found = FindControlRecursiveBy(child, match)
+            If found IsNot Nothing Then Return found
+        Next
+        Return Nothing
     End Function
 End Module

@@ -1,7 +1,7 @@
 Imports System.Configuration
 Imports System.Data
 Imports System.Data.Common
-Imports BRALEVO.Helpers.ApplicationConfiguration
+Imports BRALEVO.Helpers.Data.ApplicationConfiguration
 
 Public Class DBHelper
 #Region "private _ConnectionString [property]"
@@ -16,7 +16,7 @@ Public Class DBHelper
     Public Sub New()
         MyBase.new()
         Try
-            ConnectionString = BRALEVO.Helpers.ApplicationConfiguration.DirectDataAccessConfiguration.DefaultConnectionString
+            ConnectionString = BRALEVO.Helpers.Data.ApplicationConfiguration.DirectDataAccessConfiguration.DefaultConnectionString
             Initialize()
         Catch ex As Exception
             Throw
@@ -153,7 +153,7 @@ Public Class DBHelper
         cmd.Connection = conn
 
         ' check web.config for the default value for CommantTimeout
-        Dim t As String = ValueOrDefault(GetAppSetting("BRALEVO.Helpers.Data.DefaultCommandTimeout")).ToString()
+        Dim t As String = ValueOrDefault(GetAppSetting("BRALEVO.Helpers.Data.DefaultCommandTimeout"), "").ToString()
         If IsNumeric(t) Then
             cmd.CommandTimeout = CInt(t)
         End If
@@ -277,7 +277,7 @@ Public Class DBHelper
         param.Direction = ParameterDirection.Input
         param.ParameterName = "@data"
         param.DbType = DbType.String
-        param.Value = ValueOrDefault(data)
+        param.Value = ValueOrDefault(data, DBNull.Value)
         cmd.Parameters.Add(param)
         cmd.ExecuteNonQuery()
     End Sub
