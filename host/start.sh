@@ -1,11 +1,12 @@
 #!/usr/bin/env bash
 # Builds, creates the shop's database from its schema when it is missing, and serves the web application
 # (001_UI/src) through nginx and fastcgi-mono-server4 on 127.0.0.1. PORT (default 8080) and FASTCGI_PORT
-# (default 9000) choose the ports; RUN (default /tmp/proofs-host) holds logs, pids and the vbnc shim.
+# (default 9000) choose the ports; RUN (default /tmp/proofs-host) holds logs, pids and the vbnc shim; WEB
+# (default 001_UI/src) is the web root served.
 set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
 PORT=${PORT:-8080}; FASTCGI_PORT=${FASTCGI_PORT:-9000}; RUN=${RUN:-/tmp/proofs-host}
-web="$root/001_UI/src"
+web=${WEB:-$root/001_UI/src}
 [ "${NO_BUILD:-}" = 1 ] || dotnet build "$root/ProofsAndAlgorithms.slnx" -nologo -v q >/dev/null
 [ -f "$web/App_Data/Shop.db" ] || mono "$root/stubs/SqlServer/bin/Debug/net48/SqlServerStandIn.exe" "$web/App_Data/Shop.db" "$web/App_Data/Schema.sql"
 bash "$root/host/stop.sh" >/dev/null 2>&1 || true

@@ -104,7 +104,7 @@ Public Class CycleCount
             ' product.
             If DetailID > 0 Then
                 'update
-                BL.InventoryAdjustments.UpdateInventoryAdjustmentDetail(myValues, DetailID)
+                Core.DDA.Update("InventoryAdjustmentDetails", myValues, "DetailID=" & DetailID, True)
 
             Else
                 'insert

@@ -95,7 +95,7 @@ GO
 CREATE TABLE Inventory (
     InventoryID INT IDENTITY(1,1) PRIMARY KEY,
     ProductID INT NOT NULL,
-    Quantity INT NOT NULL,
+    Quantity INT NULL,
     LastUpdatedDate DATETIME NULL,
     CreatedDate DATETIME NOT NULL DEFAULT GETDATE(),
     IsActive BIT NOT NULL DEFAULT 1
@@ -169,4 +169,12 @@ CREATE TABLE Accounts (
     CreatedDate DATETIME NOT NULL DEFAULT GETDATE(),
     IsActive BIT NOT NULL DEFAULT 1
 )
+GO
+-- Products and their pictures have no admin page: the shop starts with these.
+INSERT INTO Brands (BrandName) VALUES ('House brand');
+INSERT INTO Categories (CategoryName) VALUES ('Tapes');
+INSERT INTO FileUploads (FileName, Section, FileContentType, IsPath, FilePath) VALUES ('tape-red.jpg', 'products', 'image/jpeg', 1, 'img/products/tape-red.jpg');
+INSERT INTO FileUploads (FileName, Section, FileContentType, IsPath, FilePath) VALUES ('tape-blue.jpg', 'products', 'image/jpeg', 1, 'img/products/tape-blue.jpg');
+INSERT INTO Products (ProductName, BrandID, CategoryID, Price, FileIds) VALUES ('Red tape', 1, 1, 4.50, '1');
+INSERT INTO Products (ProductName, BrandID, CategoryID, Price, FileIds) VALUES ('Blue tape', 1, 1, 5.25, '2');
 GO

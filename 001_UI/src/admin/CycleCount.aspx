@@ -12,6 +12,7 @@
     <telerik:RadGrid ID="rgProductInventory" runat="server" DataSourceID="odsStock" AllowPaging="True" PageSize="50" AutoGenerateColumns="False">
         <MasterTableView DataKeyNames="InventorySessionID,ProductID,DetailID">
             <Columns>
+                <telerik:GridBoundColumn DataField="InventorySessionID" HeaderText="Session" />
                 <telerik:GridBoundColumn DataField="ProductName" HeaderText="Product" />
                 <telerik:GridTemplateColumn HeaderText="Stock">
                     <ItemTemplate><asp:Label ID="lbStock" runat="server" Text='<%# Eval("OriginalQuantity") %>' /></ItemTemplate>
