@@ -441,7 +441,7 @@ Public Module Core
     Public Function ToByteArray(ByVal hex As String, Optional ByVal delimiter As String = "") As Byte()
         'remove any delimiters
 
-        hex = hex.Replace(delimiter, "")
+        If delimiter <> "" Then hex = hex.Replace(delimiter, "")
 
         'Check the length of the hex string
         If hex.Length Mod 2 <> 0 Then Return New Byte() {}
@@ -474,8 +474,9 @@ Public Module Core
         Dim path_ As String = path
 
         Dim Success As Boolean = True
+        Dim exists As Boolean = False
 
-        Dim t As New Threading.Thread(Sub() File.Exists(path_))
+        Dim t As New Threading.Thread(Sub() exists = File.Exists(path_))
         t.Start()
 
         returnValue = t.Join(timeout)
@@ -484,7 +485,7 @@ Public Module Core
             t.Abort()
         End If
 
-        Return Success
+        Return Success AndAlso exists
     End Function
 
     ''' <summary>
@@ -535,6 +536,8 @@ Public Module Core
                     sb.Append("\""")
                 Case "\"
                     sb.Append("\\")
+                Case "'"
+                    sb.Append("\'")
                 Case Chr(8)
                     sb.Append("\b")
                 Case Chr(12)
@@ -546,7 +549,7 @@ Public Module Core
                 Case Chr(9)
                     sb.Append("\t")
                 Case Else
-                    iAsc = Asc(c)
+                    iAsc = AscW(c)
                     If iAsc < &H20 OrElse iAsc > &H7F Then
                         sb.AppendFormat("\u{0:X04}", iAsc)
                     Else
@@ -854,12 +857,12 @@ Public Module Core
     End Function
 
     Function StripHTML(ByVal strHTML As String, Optional ByVal preserveLineBreaks As Boolean = True) As String
-        Dim returnValue As String
+        Dim returnValue As String = strHTML
         If preserveLineBreaks Then
             returnValue = ReplaceHTMLLineBreaks(strHTML, String.Empty)
         End If
 
-        returnValue = Regex.Replace(strHTML, "<[^<]+?>", String.Empty, RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+        returnValue = Regex.Replace(returnValue, "<[^<]+?>", String.Empty, RegexOptions.Multiline Or RegexOptions.IgnoreCase)
 
         returnValue = ReplaceHTMLSpecialWords(returnValue)
 

@@ -53,9 +53,9 @@ Public Module DateToText
         Dim Hours As Integer = Convert.ToInt32(Math.Floor(TimeSpanToDateUnit(remainingTicks, DateUnits.Hour)))
         If highestUnit = DateUnits.Minute Then remainingTicks = ts.Ticks Else remainingTicks = remainingTicks - (Hours * 36000000000)
         Dim Minutes As Integer = Convert.ToInt32(Math.Floor(TimeSpanToDateUnit(remainingTicks, DateUnits.Minute)))
-        If highestUnit = DateUnits.Second Then remainingTicks = ts.Ticks Else remainingTicks = remainingTicks - (Minutes * 600000000)
+        If highestUnit = DateUnits.Second Then remainingTicks = ts.Ticks Else remainingTicks = remainingTicks - (Minutes * 600000000L)
         Dim Seconds As Integer = Convert.ToInt32(Math.Floor(TimeSpanToDateUnit(remainingTicks, DateUnits.Second)))
-        If highestUnit = DateUnits.Millisecond Then remainingTicks = ts.Ticks Else remainingTicks = remainingTicks - (Seconds * 10000000)
+        If highestUnit = DateUnits.Millisecond Then remainingTicks = ts.Ticks Else remainingTicks = remainingTicks - (Seconds * 10000000L)
         Dim Millisecond As Integer = CInt(TimeSpanToDateUnit(remainingTicks, DateUnits.Millisecond))
 
         Dim lstNums As New List(Of String())

@@ -323,8 +323,8 @@ Public Module ImageFunctions
 
         'Change
         Dim bmPhoto As Bitmap = New Bitmap(Width, Height, Imaging.PixelFormat.Format24bppRgb)
-        ' Keeps the source DPI.
-        bmPhoto.SetResolution(imgPhoto.HorizontalResolution, imgPhoto.VerticalResolution)
+        ' Keeps the source DPI where it has one.
+        If imgPhoto.HorizontalResolution > 0 Then bmPhoto.SetResolution(imgPhoto.HorizontalResolution, imgPhoto.VerticalResolution)
         Dim grPhoto As Graphics = Graphics.FromImage(bmPhoto)
         grPhoto.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
 
@@ -391,7 +391,7 @@ Public Module ImageFunctions
 
         'Change
         Dim bmPhoto As Bitmap = New Bitmap(Width, Height, Imaging.PixelFormat.Format24bppRgb)
-        bmPhoto.SetResolution(imgPhoto.HorizontalResolution, imgPhoto.VerticalResolution)
+        If imgPhoto.HorizontalResolution > 0 Then bmPhoto.SetResolution(imgPhoto.HorizontalResolution, imgPhoto.VerticalResolution)
         Dim grPhoto As Graphics = Graphics.FromImage(bmPhoto)
         grPhoto.Clear(BackColor)
         grPhoto.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
@@ -422,7 +422,7 @@ Public Module ImageFunctions
         Dim destHeight As Integer = CInt(sourceHeight * nPercent)
 
         Dim bmPhoto As Bitmap = New Bitmap(destWidth, destHeight, Imaging.PixelFormat.Format24bppRgb)
-        bmPhoto.SetResolution(imgPhoto.HorizontalResolution, imgPhoto.VerticalResolution)
+        If imgPhoto.HorizontalResolution > 0 Then bmPhoto.SetResolution(imgPhoto.HorizontalResolution, imgPhoto.VerticalResolution)
         Dim grPhoto As Graphics = Graphics.FromImage(bmPhoto)
         grPhoto.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
         grPhoto.DrawImage(imgPhoto,
@@ -443,7 +443,7 @@ Public Module ImageFunctions
         ' with 128 gives a result 300 px tall.
         Dim destinationHeight As Integer = Math.Truncate(_Image.Height + (_Image.Height * (_Reflectivity / 255.0F)))
         Dim destinationBitmap As Bitmap = New Bitmap(_Image.Width, destinationHeight, Imaging.PixelFormat.Format24bppRgb)
-        destinationBitmap.SetResolution(_Image.HorizontalResolution, _Image.VerticalResolution)
+        If _Image.HorizontalResolution > 0 Then destinationBitmap.SetResolution(_Image.HorizontalResolution, _Image.VerticalResolution)
 
         Using destinationGraphics As Graphics = Graphics.FromImage(destinationBitmap)
             destinationGraphics.Clear(_BackgroundColor)

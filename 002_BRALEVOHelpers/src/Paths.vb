@@ -56,7 +56,7 @@ Public Module Paths
             Else
                 lastCount = 1
             End If
-            Return MakeUnique(concatted, UniqueValidator, joinerPrefix, joinerSuffix, lastCount)
+            Return MakeUnique(inp, UniqueValidator, joinerPrefix, joinerSuffix, lastCount)
         End If
     End Function
 

@@ -6,7 +6,7 @@ Public Class ConnectionSettingUpdater
     Public Property Password As String
     Private ParserSettings As BRALEVO.Helpers.ConnectionStringParserSettings
 
-    Private Shared ConnectionFieldInfo As System.Reflection.FieldInfo = GetType(System.Configuration.ConfigurationElement).GetField("_bReadOnly", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance)
+    Private Shared ConnectionFieldInfo As System.Reflection.FieldInfo = If(GetType(System.Configuration.ConfigurationElement).GetField("_bReadOnly", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance), GetType(System.Configuration.ConfigurationElement).GetField("readOnly", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance))
 
     Public Sub New(ParserSettings As BRALEVO.Helpers.ConnectionStringParserSettings, LoginName As String, Password As String)
         Me.ParserSettings = ParserSettings

@@ -35,6 +35,8 @@ Friend Class Pluralizer
         ' A word ending in "fe" does not end in "f", so the two rules never compete. For example,
         ' "knife" becomes "knives" and "leaf" becomes "leaves".
         _rules.Add("fe", "ves")
+        ' A vowel before the y only takes an "s": "day" becomes "days".
+        For Each vowelY In {"ay", "ey", "oy", "uy"} : _rules.Add(vowelY, vowelY & "s") : Next
         ' For example, "city" becomes "cities".
         _rules.Add("y", "ies")
         _rules.Add("child", "children")

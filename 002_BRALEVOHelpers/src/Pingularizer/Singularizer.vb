@@ -26,7 +26,6 @@ Class Singularizer
         Next
         _rules.Add("sses", "ss")
         _rules.Add("ves", "f")
-        _rules.Add("ves", "fe")
         _rules.Add("ies", "y")
         _rules.Add("children", "child")
         _rules.Add("feet", "foot")
