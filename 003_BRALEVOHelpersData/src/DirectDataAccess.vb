@@ -624,7 +624,7 @@ Public Class DirectDataAccess
         cmd = db.GetCommand(sql, CurrentTransaction, TransactedConnection)
         AddParameters(cmd, params)
 
-        Return db.ExecuteReader(cmd, True)
+        Return db.ExecuteReader(cmd, AutoCloseConnection)
     End Function
 
     ''' <summary>
@@ -941,7 +941,7 @@ Public Class DirectDataAccess
             'Theoritically only works for SQLCE - other data providers beware - You have been put to notice!
             If orderbySQL <> "" AndAlso Left(orderbySQL, 9).ToUpper <> "ORDER BY " Then orderbySQL = "ORDER BY " & SortCriteria
             sql = sql & " " & orderbySQL
-            Return SelectData(sql, preSQL, postSQL)
+            Return SelectData(sql, params, preSQL, postSQL)
         End If
     End Function
 

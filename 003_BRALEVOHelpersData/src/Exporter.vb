@@ -84,7 +84,7 @@ Public Class Exporter
 
                     Dim fields() As String
 
-                    fields = System.Text.RegularExpressions.Regex.Split(sr.ReadLine(), sepChar)
+                    fields = sr.ReadLine().Split({sepChar}, StringSplitOptions.None)
 
                     If firstRowContainsFieldNames = False Then
 
@@ -155,7 +155,7 @@ Public Class Exporter
 
             Dim fields() As String
 
-            fields = System.Text.RegularExpressions.Regex.Split(sr.ReadLine(), sepChar)
+            fields = sr.ReadLine().Split({sepChar}, StringSplitOptions.None)
 
             If firstRowContainsFieldNames = False Then
 

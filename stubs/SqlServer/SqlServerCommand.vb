@@ -7,6 +7,7 @@ Public Class SqlServerCommand
     Inherits DbCommand
 
     Private ReadOnly _inner As New SqliteCommand()
+    Private ReadOnly _parameters As New SqlServerParameterCollection()
     Private _connection As SqlServerConnection
 
     Public Overrides Property CommandText As String
@@ -27,12 +28,12 @@ Public Class SqlServerCommand
 
     Protected Overrides ReadOnly Property DbParameterCollection As DbParameterCollection
         Get
-            Return _inner.Parameters
+            Return _parameters
         End Get
     End Property
 
     Protected Overrides Function CreateDbParameter() As DbParameter
-        Return New SqliteParameter()
+        Return New SqlServerParameter()
     End Function
 
     Public Overrides Sub Cancel()
@@ -43,9 +44,16 @@ Public Class SqlServerCommand
     End Sub
 
     ''' <summary>
-    ''' Hands the rewritten text, the connection and the transaction on to the SQLite command.
+    ''' Hands the rewritten text, the input parameters, the connection and the transaction on to the SQLite command.
     ''' </summary>
     Private Function Ready() As SqliteCommand
+        _inner.Parameters.Clear()
+        For Each p As DbParameter In _parameters
+            If p.Direction = ParameterDirection.Input OrElse p.Direction = ParameterDirection.InputOutput Then
+                Dim sp = _inner.Parameters.AddWithValue(If(p.ParameterName.StartsWith("@"), p.ParameterName, "@" & p.ParameterName), If(p.Value, DBNull.Value))
+                If TryCast(p, SqlServerParameter)?.DbTypeSet Then sp.DbType = p.DbType
+            End If
+        Next
         _inner.Connection = _connection.Inner
         _inner.Transaction = CType(DbTransaction, SqliteTransaction)
         _inner.CommandTimeout = CommandTimeout
@@ -55,7 +63,7 @@ Public Class SqlServerCommand
             _inner.CommandText = TSql.Rewrite(CommandText)
         End If
         ' A return value is SQL Server's own; the procedure's result is 0 when it ran.
-        For Each p As SqliteParameter In _inner.Parameters
+        For Each p As DbParameter In _parameters
             If p.Direction = ParameterDirection.ReturnValue Then p.Value = 0
         Next
         Return _inner

@@ -18,7 +18,7 @@ Public Class SqlServerFactory
     End Function
 
     Public Overrides Function CreateParameter() As DbParameter
-        Return New SqliteParameter()
+        Return New SqlServerParameter()
     End Function
 End Class
 
