@@ -23,6 +23,12 @@ Public Module Emailer
                 Next
             End If
             Using client As New SmtpClient()
+                ' Mono's SmtpClient reads the host but not the delivery method of system.net/mailSettings.
+                Dim smtp = TryCast(System.Configuration.ConfigurationManager.GetSection("system.net/mailSettings/smtp"), System.Net.Configuration.SmtpSection)
+                If smtp IsNot Nothing AndAlso smtp.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+                    client.DeliveryMethod = smtp.DeliveryMethod
+                    client.PickupDirectoryLocation = smtp.SpecifiedPickupDirectory.PickupDirectoryLocation
+                End If
                 client.Send(msg)
             End Using
             msg.Attachments.Dispose()

@@ -464,8 +464,8 @@ Public Class Notifications
                                             messageValues.Add("NotifyAfter", NotifyAfter)
                                             messageValues.Add("NotificationExpiryDate", ExpireAfter)
                                             messageValues.Add("UserConfirmationNeeded", UserConfirmationNeeded)
-                                            messageValues.Add("RecipientType", RecipientType)
-                                            messageValues.Add("RecipientID", RecipientID)
+                                            messageValues.Add("RecipientType", ToRecipientType)
+                                            messageValues.Add("RecipientID", ToRecipientID)
                                             messageValues.Add("FirstName", RecipientFirstName)
                                             messageValues.Add("LastName", RecipientLastName)
                                             messageValues.Add("Phone", RecipientPhone)
@@ -549,7 +549,7 @@ Public Class Notifications
                     End Using
                     Return lst
                 Case "CUSTOMERCONTACT"
-                    Using dtr As IDataReader = DDA.SelectData("SELECT cc.*, (CASE WHEN ISNULL(CompanyName,'') = '' THEN ISNULL(IndividualFirstName,'') + ' ' + ISNULL(IndividualLastName,'') ELSE CompanyName END) AS CompanyName FROM Contacts cc INNER JOIN Clients c ON c.ID = cc.ID WHERE cc.ID = @RecipientID", sqlValues)
+                    Using dtr As IDataReader = DDA.SelectData("SELECT cc.*, (CASE WHEN ISNULL(CompanyName,'') = '' THEN ISNULL(IndividualFirstName,'') + ' ' + ISNULL(IndividualLastName,'') ELSE CompanyName END) AS CompanyName FROM Contacts cc INNER JOIN Clients c ON c.ID = cc.BelongsTo WHERE cc.ID = @RecipientID", sqlValues)
                         If dtr.Read() = True Then
                             If Severity > CInt(ValueOrDefault(dtr("ReceiveNotificationMinSeverity"), 0)) Then
                                 personDetail.CompanyName = dtr("CompanyName").ToString()

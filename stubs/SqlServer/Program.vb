@@ -9,7 +9,7 @@ Public Module Program
             Console.Error.WriteLine("usage: SqlServerStandIn.exe <database file> <script.sql>")
             Return 2
         End If
-        Using connection As New SqliteConnection("Data Source=" & args(0) & ";BinaryGUID=False")
+        Using connection As New SqliteConnection("Data Source=" & args(0) & SqlServerConnection.Options)
             connection.Open()
             TSql.RunScript(connection, IO.File.ReadAllText(args(1)))
         End Using

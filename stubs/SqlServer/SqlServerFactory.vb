@@ -31,13 +31,18 @@ Public Class SqlServerConnection
     Friend ReadOnly Inner As New SqliteConnection()
     Private _connectionString As String = ""
 
+    ''' <summary>
+    ''' GUIDs as text; readers and writers on other connections don't block each other, as on SQL Server.
+    ''' </summary>
+    Friend Const Options As String = ";BinaryGUID=False;Journal Mode=WAL"
+
     Public Overrides Property ConnectionString As String
         Get
             Return _connectionString
         End Get
         Set(value As String)
             _connectionString = value
-            Inner.ConnectionString = value & ";BinaryGUID=False"
+            Inner.ConnectionString = value & Options
         End Set
     End Property
 

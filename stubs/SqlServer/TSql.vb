@@ -125,7 +125,7 @@ Public Module TSql
     Public Sub RunScript(connection As SqliteConnection, script As String)
         For Each batch In Regex.Split(script, "^\s*GO\s*$", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
             If batch.Trim = "" Then Continue For
-            Dim proc = Regex.Match(batch, "^\s*CREATE\s+PROC(EDURE)?\s+(\[?dbo\]?\.)?\[?(\w+)\]?(.*?)\bAS\b(.*)$", Opts)
+            Dim proc = Regex.Match(batch, "^(?:\s|--[^\n]*\n)*CREATE\s+PROC(EDURE)?\s+(\[?dbo\]?\.)?\[?(\w+)\]?(.*?)\bAS\b(.*)$", Opts)
             Using cmd = connection.CreateCommand()
                 If proc.Success Then
                     cmd.CommandText = "CREATE TABLE IF NOT EXISTS __procedures (name TEXT PRIMARY KEY COLLATE NOCASE, parameters TEXT, body TEXT); INSERT OR REPLACE INTO __procedures VALUES (@name, @parameters, @body)"
