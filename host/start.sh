@@ -16,7 +16,8 @@ sdk=$(dotnet --list-sdks | tail -1 | sed 's/^\([^ ]*\) \[\(.*\)\]$/\2\/\1/')
 printf '#!/bin/sh\nexec dotnet "%s/Roslyn/bincore/vbc.dll" -sdkpath:/usr/lib/mono/4.5 "$@"\n' "$sdk" > "$RUN/shim/vbnc"
 chmod +x "$RUN/shim/vbnc"
 sed -e "s#@RUN@#$RUN#g" -e "s#@PORT@#$PORT#g" -e "s#@FASTCGI_PORT@#$FASTCGI_PORT#g" "$root/host/nginx.conf" > "$RUN/nginx.conf"
-PATH="$RUN/shim:$PATH" MONO_IOMAP=all nohup fastcgi-mono-server4 "/applications=/:$web${EXTRA_APPS:-}" "/socket=tcp:127.0.0.1:$FASTCGI_PORT" >"$RUN/fastcgi.log" 2>&1 &
+controls="$root/004_BRALEVOHelpersWebControls/example"
+PATH="$RUN/shim:$PATH" MONO_IOMAP=all nohup fastcgi-mono-server4 "/applications=/:$web,/controls:$controls" "/socket=tcp:127.0.0.1:$FASTCGI_PORT" >"$RUN/fastcgi.log" 2>&1 &
 echo $! > "$RUN/fastcgi.pid"
 nginx -p "$RUN" -c "$RUN/nginx.conf"
-echo "http://127.0.0.1:$PORT/"
+echo "http://127.0.0.1:$PORT/ (and the web controls example: http://127.0.0.1:$PORT/controls/)"

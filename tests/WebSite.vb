@@ -12,14 +12,16 @@ Public Class WebSite
     Private ReadOnly _run As String
     Private ReadOnly _cookies As New CookieContainer()
     Public Property LastUrl As String
+    ''' <summary>What the page's master puts before the names of its controls.</summary>
+    Public Property FieldPrefix As String = "ctl00$ContentPlaceHolder1$"
 
-    Public Sub New(webRoot As String, port As Integer, Optional extraApps As String = "")
+    Public Sub New(webRoot As String, port As Integer)
         _port = port
         _run = "/tmp/proofs-test-" & port
         Dim web = IO.Path.Combine(_run, "web")
         If IO.Directory.Exists(_run) Then Shell("bash", "-c ""chmod -R u+w '" & _run & "'; rm -rf '" & _run & "'""")
         Shell("bash", "-c ""mkdir -p '" & web & "' && cp -r '" & webRoot & "/.' '" & web & "' && rm -f '" & web & "/App_Data/Shop.db'""")
-        Dim env = "NO_BUILD=1 WEB='" & web & "' RUN='" & _run & "' PORT=" & port & " FASTCGI_PORT=" & (port + 1000) & " EXTRA_APPS='" & extraApps & "'"
+        Dim env = "NO_BUILD=1 WEB='" & web & "' RUN='" & _run & "' PORT=" & port & " FASTCGI_PORT=" & (port + 1000) & ""
         Shell("bash", "-c """ & env & " bash '" & RepoRoot & "/host/start.sh'""")
     End Sub
 
@@ -74,9 +76,9 @@ Public Class WebSite
         For Each m As Match In Regex.Matches(html, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""")
             values(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
         Next
-        values("__EVENTTARGET") = If(target = "", "", "ctl00$ContentPlaceHolder1$" & target)
+        values("__EVENTTARGET") = If(target = "", "", FieldPrefix & target)
         For Each f In fields
-            values("ctl00$ContentPlaceHolder1$" & f.Key) = f.Value
+            values(FieldPrefix & f.Key) = f.Value
         Next
         Return Send(path, String.Join("&", values.Select(Function(v) WebUtility.UrlEncode(v.Key) & "=" & WebUtility.UrlEncode(v.Value))))
     End Function

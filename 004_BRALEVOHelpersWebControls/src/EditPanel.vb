@@ -308,8 +308,8 @@ Public Class EditPanel
         If Not IsScriptRegistered Then
             IsScriptRegistered = True
 
-            ' The jQuery helpers are registered only on the first request, not on postbacks.
-            If Not Page.IsPostBack Then ScriptManager.RegisterStartupScript(Page, GetType(Page), "EditPanelScript", PageScript, True)
+            ' The jQuery helpers are registered on every request: a full postback renders a new page.
+            ScriptManager.RegisterStartupScript(Page, GetType(Page), "EditPanelScript", PageScript, True)
 
             If CombinedJavascriptForAllInstances.Count > 0 Then
                 Dim jScripts As String = ""

@@ -84,6 +84,11 @@ Public Class GroupRadioButton
             End Select
         End Sub
 
+        ' Mono writes the control's own attributes (a value="..." set in markup) by name.
+        Public Overrides Sub AddAttribute(ByVal name As String, ByVal value As String)
+            If Not {"name", "value"}.Contains(name.ToLowerInvariant) Then MyBase.AddAttribute(name, value)
+        End Sub
+
         ' Override RenderBeginTag to force render our own name and value
         ' attributes.
         Public Overrides Sub RenderBeginTag(ByVal tagKey As System.Web.UI.HtmlTextWriterTag)
