@@ -60,7 +60,7 @@ Public Class WebSite
         For attempt = 1 To 30
             Try
                 Return Send(path, Nothing)
-            Catch ex As WebException When attempt < 30 AndAlso ex.Response Is Nothing OrElse CType(ex.Response, HttpWebResponse).StatusCode = HttpStatusCode.BadGateway
+            Catch ex As WebException When attempt < 30 AndAlso (ex.Response Is Nothing OrElse CType(ex.Response, HttpWebResponse).StatusCode = HttpStatusCode.BadGateway)
                 Threading.Thread.Sleep(1000)
             End Try
         Next
