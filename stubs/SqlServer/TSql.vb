@@ -133,7 +133,7 @@ Public Module TSql
                     cmd.Parameters.AddWithValue("@parameters", proc.Groups(4).Value.Trim)
                     cmd.Parameters.AddWithValue("@body", proc.Groups(5).Value.Trim)
                 Else
-                    cmd.CommandText = String.Join(";" & vbLf, Regex.Split(batch, ";\s*$", RegexOptions.Multiline).Where(Function(s) s.Trim <> "").Select(AddressOf Rewrite))
+                    cmd.CommandText = RewriteStatements(batch)
                 End If
                 cmd.ExecuteNonQuery()
             End Using
@@ -159,6 +159,13 @@ Public Module TSql
                 parameters.AddWithValue(p.Groups(1).Value, If(p.Groups(3).Success AndAlso Not p.Groups(3).Value.Equals("NULL", StringComparison.OrdinalIgnoreCase), CObj(p.Groups(3).Value.Trim("'"c)), DBNull.Value))
             End If
         Next
-        Return String.Join(";" & vbLf, Regex.Split(body, ";\s*$", RegexOptions.Multiline).Where(Function(s) s.Trim <> "").Select(AddressOf Rewrite))
+        Return RewriteStatements(body)
+    End Function
+
+    ''' <summary>
+    ''' Rewrites each statement of a batch or procedure body (statements end with ";" at a line's end).
+    ''' </summary>
+    Private Function RewriteStatements(text As String) As String
+        Return String.Join(";" & vbLf, Regex.Split(text, ";\s*$", RegexOptions.Multiline).Where(Function(s) s.Trim <> "").Select(AddressOf Rewrite))
     End Function
 End Module
