@@ -109,6 +109,8 @@ Public Class HelpersTests
         Dim derived = Converter.Convert.ToDerived(Of Item, LabelledItem)(item)
         Assert.That(derived.Label, [Is].EqualTo("roll x2"))
         Assert.That(ProxyHelper(Of ILabel).Create(New Labeller()).Label("hi"), [Is].EqualTo("hi!"))
+        Core.CallMethod(item, "", "set_Qty", New Object() {5})
+        Assert.That(item.Qty, [Is].EqualTo(5), "CallMethod on the object's own type")
     End Sub
 
     <Test>
@@ -127,9 +129,11 @@ Public Class HelpersTests
         Assert.That(Core.MakeSQLCompliant("O'Brien"), [Is].EqualTo("O''Brien"))
         Assert.That(Core.MakeSQLCompliantParameterName("Unit Price"), Does.Not.Contain(" "))
         Assert.That(Core.FixJSString("it's ""a""\" & vbLf & "é€"), [Is].EqualTo("it\'s \""a\""\\\n\u00E9\u20AC"))
-        Assert.That(Core.StripHTML("<p>one<br/>two &amp; three</p>"), [Is].EqualTo("onetwo & three"))
+        Assert.That(Core.StripHTML("<p>one<br/>two &amp; three</p>"), [Is].EqualTo("one" & vbCrLf & "two & three"))
+        Assert.That(Core.StripHTML("Line1<br />Line2 <b>bold</b><hr>"), [Is].EqualTo("Line1" & vbCrLf & "Line2 bold"))
         Assert.That(Core.StripHTML("<p>one</p>", False), [Is].EqualTo("one"))
         Assert.That(Core.CleanHtml("<P>one" & vbCrLf & "two</P><script>bad()</script><BR>"), [Is].EqualTo("<p>one<br />two</p>bad()"))
+        Assert.That(Core.CleanHtml("<iframe src='x'></iframe><input><body onload='x'><i>ok</i><blockquote>q</blockquote>"), [Is].EqualTo("<i>ok</i><blockquote>q</blockquote>"))
     End Sub
 
     <Test>
@@ -184,13 +188,14 @@ Public Class HelpersTests
             Assert.That(ImageFunctions.ResizeImage(image, 50, 50).Size, [Is].EqualTo(New Size(50, 50)))
             Assert.That(ImageFunctions.ResizeImage(image, 50.0).Size, [Is].EqualTo(New Size(100, 50)))
             Assert.That(ImageFunctions.CropImage(image, 40, 40, ImageFunctions.AnchorPosition.Top).Size, [Is].EqualTo(New Size(40, 40)))
+            Assert.That({ImageFunctions.ResizeImage(image, 100, 0).Size, ImageFunctions.CropImage(image, 0, 50, ImageFunctions.AnchorPosition.Left).Size}, [Is].EqualTo({New Size(100, 50), New Size(100, 50)}), "a zero side")
             Assert.That(ImageFunctions.ResizeAndCropAndCenter(image, 30, 30).Size, [Is].EqualTo(New Size(30, 30)))
             Assert.That(ImageFunctions.DrawReflection(image, Color.White, 255).Size, [Is].EqualTo(New Size(200, 200)))
             Using g = Graphics.FromImage(image)
                 g.Clear(Color.Blue)
             End Using
             Dim rounded = ImageFunctions.MakeRoundedCorners(image, 20)
-            Assert.That(rounded.GetPixel(0, 0).A, [Is].EqualTo(0))
+            Assert.That({rounded.GetPixel(0, 0).A, rounded.GetPixel(199, 0).A, rounded.GetPixel(0, 99).A, rounded.GetPixel(199, 99).A}, [Is].EqualTo({0, 0, 0, 0}))
             Assert.That(rounded.GetPixel(100, 50).ToArgb, [Is].EqualTo(Color.Blue.ToArgb))
             Assert.That(ThumbnailGenerator.CreateThumbnail(source, 20, 20).Width, [Is].LessThanOrEqualTo(20))
         End Using
@@ -216,6 +221,7 @@ Public Class HelpersTests
         Assert.That(Formatter.ByteSize(0), [Is].EqualTo("0 B"))
         Assert.That({"city", "day", "knife", "class", "child"}.Select(AddressOf Pingularizer.Core.ToPlural), [Is].EqualTo({"cities", "days", "knives", "classes", "children"}))
         Assert.That({"cities", "days", "leaves", "classes", "children"}.Select(AddressOf Pingularizer.Core.ToSingular), [Is].EqualTo({"city", "day", "leaf", "class", "child"}))
+        Assert.That({"users", "promotions", "series", "fish"}.Select(AddressOf Pingularizer.Core.ToSingular), [Is].EqualTo({"user", "promotion", "series", "fish"}))
         Dim london As New Geography.GeoLocationPoint(51.5074, -0.1278), paris As New Geography.GeoLocationPoint(48.8566, 2.3522)
         Assert.That(Geography.GeoHelper.CalculateDistanceUsingHaversine(london, paris, "K"c), [Is].EqualTo(344).Within(2))
         Assert.That(Geography.GeoHelper.IsGeoLocationValid("91", "0"), [Is].False)

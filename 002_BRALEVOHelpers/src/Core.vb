@@ -156,7 +156,9 @@ Public Module Core
 
         tName = className.Split(","c)
         Try
-            If tName.Length = 1 Then
+            If tInstance IsNot Nothing Then
+                t = tInstance.GetType
+            ElseIf tName.Length = 1 Then
                 t = Type.GetType(tName(0))
             Else
                 t = System.Reflection.Assembly.Load(tName(1)).GetType(tName(0))
@@ -828,7 +830,7 @@ Public Module Core
     End Function
 
     Public Function ReplaceHTMLLineBreaks(ByVal htmlContent As String, ByVal replaceWith As String) As String
-        Return Regex.Replace(htmlContent, "(?:<[^<]*[br/]>)", replaceWith, RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+        Return Regex.Replace(htmlContent, "<br\s*/?>", replaceWith, RegexOptions.Multiline Or RegexOptions.IgnoreCase)
     End Function
 
     Private _htmlWords As Dictionary(Of String, String)
@@ -859,7 +861,7 @@ Public Module Core
     Function StripHTML(ByVal strHTML As String, Optional ByVal preserveLineBreaks As Boolean = True) As String
         Dim returnValue As String = strHTML
         If preserveLineBreaks Then
-            returnValue = ReplaceHTMLLineBreaks(strHTML, String.Empty)
+            returnValue = ReplaceHTMLLineBreaks(strHTML, vbCrLf)
         End If
 
         returnValue = Regex.Replace(returnValue, "<[^<]+?>", String.Empty, RegexOptions.Multiline Or RegexOptions.IgnoreCase)
@@ -881,7 +883,7 @@ Public Module Core
             'remove all tags except for those listed below
             Dim allowedTags As String = "i|b|u|sup|sub|ol|ul|li|br|h2|h3|h4|h5|span|div|p|a|img|blockquote"
 
-            Dim tagPattern As String = "</?(?(?=" + allowedTags + ")notag|[a-zA-Z0-9]+)(?:\s[a-zA-Z0-9\-]+=?(?:([""']?).*?\1?)?)*\s*/?>"
+            Dim tagPattern As String = "</?(?(?=(?:" + allowedTags + ")\b)notag|[a-zA-Z0-9]+)(?:\s[a-zA-Z0-9\-]+=?(?:([""']?).*?\1?)?)*\s*/?>"
             html = Regex.Replace(html, tagPattern, "", RegexOptions.Compiled)
 
             ' Standardize all <br/> tags, including the whitespace around them, to <br />.

@@ -240,11 +240,11 @@ Public Module ImageFunctions
         ' Works on a same-size copy, so the caller's image is not painted on.
         Dim bm As New Bitmap(im, im.Width, im.Height)
 
-        Dim gr As Graphics = Graphics.FromImage(bm)
-
         Dim semicircleBrush = New SolidBrush(Color.Red)
 
         For i As Integer = 0 To 3
+            ' A Graphics each turn: one made before the loop keeps drawing on the pixels from before RotateFlip.
+            Dim gr As Graphics = Graphics.FromImage(bm)
             Dim Points(2) As Point
             Points(0).X = 0 : Points(0).Y = 0
             Points(1).X = Radius : Points(1).Y = 0
@@ -260,13 +260,13 @@ Public Module ImageFunctions
             gr.FillPath(semicircleBrush, Path)
 
             Path.Dispose()
+            gr.Dispose()
             ' Fill the top-left corner, then rotate 90 degrees. Four turns bring every corner to
             ' the top-left and return the image upright.
             bm.RotateFlip(RotateFlipType.Rotate90FlipNone)
         Next
 
         semicircleBrush.Dispose()
-        gr.Dispose()
         ' Pixel (0,0) holds the red fill. Every pixel of that exact colour, including ones inside
         ' the picture, becomes transparent.
         Dim bkcolor As Color = bm.GetPixel(0, 0)
@@ -294,6 +294,9 @@ Public Module ImageFunctions
         ' Scales by the larger ratio so the target box is fully covered, and Anchor places the
         ' overflowing side. For example, 800x600 into 200x200 uses factor 0.333 and draws at
         ' 267x200, x = -33 when centered.
+        ' A zero Width or Height takes the other side's ratio.
+        If Width = 0 Then Width = CInt(sourceWidth * Height / sourceHeight)
+        If Height = 0 Then Height = CInt(sourceHeight * Width / sourceWidth)
         nPercentW = CSng(Width) / CSng(sourceWidth)
         nPercentH = CSng(Height) / CSng(sourceHeight)
         If nPercentH < nPercentW Then
@@ -361,9 +364,11 @@ Public Module ImageFunctions
         Dim nPercentW As Single = 0
         Dim nPercentH As Single = 0
 
+        ' A zero Width or Height takes the other side's ratio, keeping the aspect ratio.
+        If Width = 0 Then Width = CInt(sourceWidth * Height / sourceHeight)
+        If Height = 0 Then Height = CInt(sourceHeight * Width / sourceWidth)
         nPercentW = CSng(Width) / CSng(sourceWidth)
         nPercentH = CSng(Height) / CSng(sourceHeight)
-        ' A zero Width or Height takes the other side's ratio, keeping the aspect ratio.
         If nPercentW = 0 Then
             nPercentW = nPercentH
         End If

@@ -22,7 +22,7 @@ Class Singularizer
 
     Shared Sub New()
         For Each ex As String In _commonWords
-            _rules.Add(ex, ex.Substring(ex.Length - 1))
+            _rules.Add(ex, ex.Substring(0, ex.Length - 1))
         Next
         _rules.Add("sses", "ss")
         _rules.Add("ves", "f")
@@ -68,6 +68,7 @@ Class Singularizer
         If inp = "user" Then
             Return "user"
         End If
+        If _customExceptions.Contains(inp) Then Return inp
 
         ' The first rule key the word ends with wins.
         For Each key As KeyValuePair(Of String, String) In _rules
