@@ -58,6 +58,13 @@ Public Class DataTests
         Assert.That(DDA.Insert("Items", Item("next")), [Is].EqualTo(11))
         DDA.ReseedIdentity("Items", ReSeedValue:=100)
         Assert.That(DDA.Insert("Items", Item("after reseed")), [Is].EqualTo(101))
+        Dim twenty = Item("twenty")
+        twenty.Add("ID", 20)
+        Assert.That(DDA.InsertWithIdentity("Items", twenty, ReSeedValue:=200), [Is].EqualTo(20))
+        Assert.That(DDA.Insert("Items", Item("after 200")), [Is].EqualTo(201))
+        DDA.Delete("Items", "ID", 201, False)
+        DDA.ReseedIdentity("Items")
+        Assert.That(DDA.Insert("Items", Item("top row deleted")), [Is].EqualTo(202), "a reseed without a value never lowers the counter")
     End Sub
 
     <Test>
@@ -89,6 +96,7 @@ Public Class DataTests
         Dim rows = BRALEVO.Helpers.Core.ToDataTable(DDA.ExecuteStoredProcedure("ItemsNamed", New Dictionary(Of String, Object) From {{"Name", "x"}, {"MinQty", 5}}))
         Assert.That(rows.Rows.Count, [Is].EqualTo(1))
         Assert.That(DDA.ExecuteStoredProcedure("ItemsNamed", New Dictionary(Of String, Object) From {{"Name", "x"}}, DirectDataAccess.StoredProcedueReturnTypes.NonQuery), [Is].EqualTo(0))
+        Assert.That(DDA.ExecuteStoredProcedure("ItemsCount", New Dictionary(Of String, Object) From {{"Name", "x"}}, DirectDataAccess.StoredProcedueReturnTypes.Scalar), [Is].EqualTo(2))
     End Sub
 
     <Test>
@@ -102,11 +110,11 @@ Public Class DataTests
         Using r = DDA.GetRecord("Items", "ID", 3)
             Assert.That(r.Read AndAlso r("Name").ToString = "c", [Is].True)
         End Using
-        Assert.That(BRALEVO.Helpers.Core.ToListOfFirstColumn(DDA.SelectDataPaginated("SELECT Name FROM Items WHERE Qty >= @Min", 0, 10, "Name DESC", p)), [Is].EqualTo({"d", "c", "b"}))
+        Assert.That(BRALEVO.Helpers.Core.ToListOfFirstColumn(DDA.SelectDataPaginated("SELECT Name FROM Items WHERE Qty >= @Min", 1, 2, "Name DESC", p)), [Is].EqualTo({"c", "b"}))
         Assert.That(DDA.SelectDataCount("SELECT * FROM Items WHERE Qty >= @Min", p), [Is].EqualTo(3))
         Assert.That(DDA.SelectDataCount("SELECT * FROM Items"), [Is].EqualTo(4))
         Dim query As New SQLQuery With {.SQL = "SELECT Name FROM Items WHERE Qty >= @Min", .Parameters = p, .SortBy = "Name"}
-        Assert.That(BRALEVO.Helpers.Core.ToListOfFirstColumn(DDA.SelectDataPaginated(query, 0, 10)), [Is].EqualTo({"b", "c", "d"}))
+        Assert.That(BRALEVO.Helpers.Core.ToListOfFirstColumn(DDA.SelectDataPaginated(query, 0, 2)), [Is].EqualTo({"b", "c"}))
         Assert.That(DDA.SelectDataCount(query), [Is].EqualTo(3))
     End Sub
 

@@ -696,13 +696,13 @@ Public Class DirectDataAccess
 
         db.AddInParameter(cmd, returnParam)
 
-        ' Only Reader returns the reader itself. Scalar, NonQuery and any other value all run
-        ' ExecuteNonQuery and return the procedure's return value.
+        ' Reader returns the reader and Scalar the first value the procedure selects. NonQuery
+        ' and any other value run ExecuteNonQuery and return the procedure's return value.
         Select Case returnType
             Case StoredProcedueReturnTypes.Reader
                 Return db.ExecuteReader(cmd, AutoCloseConnection)
             Case StoredProcedueReturnTypes.Scalar
-                db.ExecuteNonQuery(cmd, AutoCloseConnection)
+                Return db.ExecuteScalar(cmd, AutoCloseConnection)
             Case StoredProcedueReturnTypes.NonQuery
                 db.ExecuteNonQuery(cmd, AutoCloseConnection)
             Case Else
@@ -922,7 +922,7 @@ Public Class DirectDataAccess
     ''' <remarks></remarks>
     Public Function SelectDataPaginated(ByVal sql As String, ByVal startRowIndex As Integer, ByVal maximumRows As Integer, Optional ByVal SortCriteria As String = "", Optional ByVal params As Dictionary(Of String, Object) = Nothing, Optional ByVal preSQL As String = "", Optional ByVal postSQL As String = "") As IDataReader
         Dim orderbySQL As String = Core.ValueOrDefault(SortCriteria, "", True, True, True, True, False, True, True, Nothing, Nothing).ToString().Trim()
-        If TypeOf (db.DatabaseProviderFactory) Is SqlClientFactory Then
+        If Not IsSQLCe Then
             If orderbySQL <> "" Then
                 If Left(orderbySQL, 9).ToUpper <> "ORDER BY " Then orderbySQL = "ORDER BY " & SortCriteria
             Else

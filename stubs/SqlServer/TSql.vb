@@ -15,8 +15,8 @@ Public Module TSql
         sql = Regex.Replace(sql, "\bSET\s+(IDENTITY_INSERT\s+\S+\s+(ON|OFF)|NOCOUNT\s+(ON|OFF))\s*;?", "", Opts)
         sql = Regex.Replace(sql, "\bDBCC\s+CHECKIDENT\s*\(\s*'([^']+)'\s*,\s*RESEED\s*(,\s*(-?\d+)\s*)?\)",
                             Function(m) If(m.Groups(3).Success,
-                                "UPDATE sqlite_sequence SET seq = " & m.Groups(3).Value & " WHERE name = '" & m.Groups(1).Value & "';",
-                                "UPDATE sqlite_sequence SET seq = (SELECT IFNULL(MAX(rowid), 0) FROM [" & m.Groups(1).Value & "]) WHERE name = '" & m.Groups(1).Value & "';"), Opts)
+                                ";UPDATE sqlite_sequence SET seq = " & m.Groups(3).Value & " WHERE name = '" & m.Groups(1).Value & "';",
+                                ";UPDATE sqlite_sequence SET seq = MAX(seq, (SELECT IFNULL(MAX(rowid), 0) FROM [" & m.Groups(1).Value & "])) WHERE name = '" & m.Groups(1).Value & "';"), Opts)
         sql = Regex.Replace(sql, "@@IDENTITY|SCOPE_IDENTITY\(\)", "last_insert_rowid()", Opts)
         sql = Regex.Replace(sql, "\b(\[?dbo\]?\.)(?=\[?\w)", "", Opts)
         sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", Opts)

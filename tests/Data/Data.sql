@@ -17,3 +17,6 @@ GO
 CREATE PROCEDURE ItemsNamed @Name NVARCHAR(50), @MinQty INT = 0 AS
 SELECT * FROM Items WHERE Name = @Name AND Qty >= @MinQty
 GO
+CREATE PROCEDURE ItemsCount @Name NVARCHAR(50) AS
+SELECT COUNT(*) FROM Items WHERE Name = @Name
+GO
