@@ -38,7 +38,7 @@ Public Class NotifierTests
 
     Private Sub Rule(recipientType As String, recipientID As String, Optional related As Boolean = False)
         DDA.Insert("NotificationRules", Row("NotificationRuleID", Guid.NewGuid, "EventID", "Shipped", "RecipientType", recipientType, "RecipientID", recipientID,
-                                            "Severity", 2, "NotificationMethodID", "Email", "ShortMessage", "Shipped, [FIRSTNAME]", "Header", "Hello [NAME],",
+                                            "Severity", 2, "NotificationMethodID", "Email", "ShortMessage", "Shipped, [FIRSTNAME] ([COMPANYNAME])", "Header", "Hello [NAME],",
                                             "Footer", "The shop", "NotifyEventRelatedCustomer", related, "NotifyEventRelatedCustomerContact", related,
                                             "NotifyEventRelatedVendorContact", related, "NotifiyEventRelatedEmployee", related))
     End Sub
@@ -57,13 +57,13 @@ Public Class NotifierTests
         DDA.Insert("DistributionListMembers", Row("DistributionListID", "team", "RecipientType", "VendorContact", "RecipientID", vic.ToString))
         Dim client = DDA.Insert("Clients", Row("CompanyName", "Buyer Ltd"))
         Dim cat = DDA.Insert("Contacts", Row("BelongsTo", client, "FirstName", "Cat", "Email", "cat@example.com"))
-        DDA.Update("Contacts", Row("CustomerContactID", cat), "ID = " & cat)
         Rule("Employee", ann.ToString)
         Rule("DistributionList", "team")
         Rule("", "", related:=True)
         Raise(New Notifications.EventInfo With {.EventID = "Shipped", .NotificationText = "Order [LIVE_OrderNo]", .CustomerContactID = cat, .VendorContactID = vic})
         Assert.That(Messages, [Is].EqualTo({"CUSTOMERCONTACT:" & cat & ":cat@example.com", "EMPLOYEE:" & ann & ":ann@example.com", "EMPLOYEE:" & bob & ":bob@example.com",
                                              "VENDORCONTACT:" & vic & ":vic@example.com", "VENDORCONTACT:" & vic & ":vic@example.com"}))
+        Assert.That(BRALEVO.Helpers.Core.ToListOfFirstColumn(DDA.SelectData("SELECT DISTINCT ShortMessage FROM NotificationMessages WHERE RecipientType = 'VENDORCONTACT'")), [Is].EqualTo({"Shipped, Vic (Tapes Inc)"}))
     End Sub
     Private Function Queue(email As String) As Guid
         Dim id = Guid.NewGuid

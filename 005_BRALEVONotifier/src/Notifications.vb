@@ -387,10 +387,8 @@ Public Class Notifications
 
                                             NotificationMessageShort = NotificationMessageShort.Replace("[COMPANYNAME]", RecipientCompanyName)
                                             ' In these replacements a Nothing value deletes the
-                                            ' token, as String.Replace does. Vendor recipients
-                                            ' never get a CompanyName, so [COMPANYNAME] vanishes
-                                            ' for them. [NAME] becomes a single space when both
-                                            ' names are empty.
+                                            ' token, as String.Replace does. [NAME] becomes a
+                                            ' single space when both names are empty.
                                             NotificationMessageShort = NotificationMessageShort.Replace("[FIRSTNAME]", RecipientFirstName)
                                             NotificationMessageShort = NotificationMessageShort.Replace("[LASTNAME]", RecipientLastName)
                                             NotificationMessageShort = NotificationMessageShort.Replace("[NAME]", RecipientFirstName & " " & RecipientLastName)
@@ -568,6 +566,7 @@ Public Class Notifications
                         ' CUSTOMER adds every contact.
                         If dtr.Read() = True Then
                             If Severity > CInt(ValueOrDefault(dtr("ReceiveNotificationMinSeverity"), 0)) Then
+                                personDetail.CompanyName = dtr("CompanyName").ToString()
                                 personDetail.FirstName = dtr("FirstName").ToString()
                                 personDetail.LastName = dtr("LastName").ToString()
                                 personDetail.Email = dtr("Email").ToString()
@@ -581,6 +580,7 @@ Public Class Notifications
                     Using dtr As IDataReader = DDA.SelectData("SELECT vc.*, v.Name AS CompanyName FROM VendorContacts vc INNER JOIN Vendors v ON v.VendorID = vc.VendorID WHERE vc.VendorContactID = @RecipientID", sqlValues)
                         If dtr.Read() = True Then
                             If Severity > CInt(ValueOrDefault(dtr("ReceiveNotificationMinSeverity"), 0)) Then
+                                personDetail.CompanyName = dtr("CompanyName").ToString()
                                 personDetail.FirstName = dtr("FirstName").ToString()
                                 personDetail.LastName = dtr("LastName").ToString()
                                 personDetail.Email = dtr("Email").ToString()

@@ -65,7 +65,7 @@ CREATE TABLE Clients (
 GO
 CREATE TABLE Contacts (
     ID INT IDENTITY(1,1) PRIMARY KEY,
-    CustomerContactID INT NULL,
+    CustomerContactID AS (ID),
     BelongsTo INT NOT NULL,
     FirstName NVARCHAR(100) NULL,
     LastName NVARCHAR(100) NULL,
