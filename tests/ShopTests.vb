@@ -28,7 +28,7 @@ Public Class ShopTests
     <TestCase("Default.aspx"), TestCase("Home.aspx"), TestCase("admin/brands.aspx"), TestCase("admin/Categories.aspx"),
      TestCase("admin/Colors.aspx"), TestCase("admin/CoreDiameters.aspx"), TestCase("admin/LabelSize.aspx"), TestCase("admin/Price.aspx"),
      TestCase("admin/ProductInventory.aspx"), TestCase("admin/AdjustmentSessions.aspx"), TestCase("admin/CycleCount.aspx?sessionid=1"),
-     TestCase("admin/Clients.aspx"), TestCase("admin/dashboard.aspx")>
+     TestCase("admin/Clients.aspx"), TestCase("admin/dashboard.aspx"), TestCase(""), TestCase("controls/")>
     Public Sub U11_PageOpens(page As String)
         Dim html = Site.Get(page)
         Assert.That(html, Does.Contain("</html>"))
@@ -53,7 +53,7 @@ Public Class ShopTests
         Dim html = Site.Get(page)
         html = Site.Post(page, html, Fields(textBox, "first " & grid, "btnSave", "Save"))
         html = Site.Post(page, html, Fields(textBox, "second " & grid, "btnSave", "Save"))
-        Dim rows = WebSite.Rows(Site.Get(page), grid)
+        Dim rows = WebSite.Rows(html, grid)
         Assert.That(rows.Where(Function(r) r.Contains("|first " & grid & "|") OrElse r.Contains("|second " & grid & "|")).Count, [Is].EqualTo(2))
         Assert.That(rows.First, Does.Contain("|second " & grid & "|"), "newest first")
     End Sub
@@ -104,11 +104,14 @@ Public Class ShopTests
     Public Sub U10_CountingARowSavesItAndPostAllSetsInventory()
         Dim html = Site.Get("admin/ProductInventory.aspx")
         Dim red = Text.RegularExpressions.Regex.Match(html, "<option value=""(\d+)"">Red tape").Groups(1).Value
-        Site.Post("admin/ProductInventory.aspx", html, Fields("ddlProducts", red, "txtQuantity", "12", "btnSave", "Save"))
+        Dim blue = Text.RegularExpressions.Regex.Match(html, "<option value=""(\d+)"">Blue tape").Groups(1).Value
+        html = Site.Post("admin/ProductInventory.aspx", html, Fields("ddlProducts", red, "txtQuantity", "12", "btnSave", "Save"))
+        Site.Post("admin/ProductInventory.aspx", html, Fields("ddlProducts", blue, "txtQuantity", "4", "btnSave", "Save"))
         Dim url = NewSession("U10 count")
         Dim id = url.Split("="c).Last
         html = Site.Get(url)
         Dim rows = WebSite.Rows(html, "rgProductInventory")
+        Assert.That(rows.All(Function(r) r.StartsWith(id & "|")), [Is].True, "only this session's rows")
         Dim redRow = rows.FindIndex(Function(r) r.StartsWith(id & "|Red tape|12|"))
         Assert.That(redRow, [Is].GreaterThanOrEqualTo(0))
         Dim box = "rgProductInventory$ctl" & (redRow + 2).ToString("00") & "$txtFrozen"
@@ -119,9 +122,16 @@ Public Class ShopTests
         html = Site.Post(url, html, Fields("txtKeywords", "red", "btnSearch", "Search"))
         Assert.That(WebSite.Rows(html, "rgProductInventory").All(Function(r) r.Contains("|Red tape|")), [Is].True)
 
-        Site.Post(url, Site.Get(url), Fields("btnPostAll", "Post All"))
-        Assert.That(WebSite.Rows(Site.Get("admin/ProductInventory.aspx"), "rgProductInventory"), Does.Contain("Red tape|House brand|Tapes|9"))
-        html = Site.Get(url)
+        Dim other = NewSession("U10 other")
+        html = Site.Get(other)
+        Assert.That(WebSite.Rows(html, "rgProductInventory").All(Function(r) r.StartsWith(other.Split("="c).Last & "|")), [Is].True, "a second session lists its own rows")
+        Assert.That(WebSite.Rows(Site.Post(other, html, Fields("chkProcessed", "on", "btnSearch", "Search")), "rgProductInventory"), [Is].Empty, "Processed: none posted")
+
+        Dim blueStock = WebSite.Rows(Site.Get("admin/ProductInventory.aspx"), "rgProductInventory").Where(Function(r) r.StartsWith("Blue tape|")).ToList
+        html = Site.Post(url, Site.Get(url), Fields("btnPostAll", "Post All"))
+        Dim stock = WebSite.Rows(Site.Get("admin/ProductInventory.aspx"), "rgProductInventory")
+        Assert.That(stock, Does.Contain("Red tape|House brand|Tapes|9"))
+        Assert.That(stock.Where(Function(r) r.StartsWith("Blue tape|")), [Is].EqualTo(blueStock), "an uncounted product keeps its stock")
         Dim postedRow = WebSite.Rows(html, "rgProductInventory").FindIndex(Function(r) r.StartsWith(id & "|Red tape|"))
         Assert.That(html, Does.Match("name=""ctl00\$ContentPlaceHolder1\$rgProductInventory\$ctl" & (postedRow + 2).ToString("00") & "\$txtFrozen""[^>]*disabled=""disabled"""))
     End Sub

@@ -31,7 +31,7 @@ Public Class CycleCount
 #Region " methods "
     Private Sub Search()
         Dim Keywords As String = ""
-        Dim Criteria As String = ""
+        Dim Criteria As String = "InventoryAdjustmentDetails.InventorySessionID = " & ISessionID
 
         'Check for Keywords
         If txtKeywords.Text.ToString.Length > 0 Then
@@ -40,17 +40,17 @@ Public Class CycleCount
 
         'Check if brand is selected
         If ddlBrands.SelectedIndex > 0 Then
-
+            Criteria &= " AND Products.BrandID = " & ddlBrands.SelectedValue
         End If
 
         'Check if Is Frozen
         If chkFrozen.Checked Then
-
+            Criteria &= " AND InventoryAdjustmentDetails.IsCounted = 1"
         End If
 
         'Check if is Processed
         If chkProcessed.Checked Then
-
+            Criteria &= " AND InventoryAdjustmentDetails.IsPosted = 1"
         End If
 
         'Finally set the ODS defaults
@@ -136,6 +136,7 @@ Public Class CycleCount
             If rows > 0 Then
                 Dim i As Integer = BL.InventoryAdjustments.UpdateInventoryAfterProcessing(ISessionID)
             End If
+            rgProductInventory.DataBind()
 
         Catch ex As Exception
             WebMsgBox.ShowError(ex.Message, True)

@@ -15,6 +15,7 @@ Public Class Price
 
             ' Cleared only after the insert succeeds, so a failed save keeps the text.
             txtPriceRange.Text = ""
+            rgPriceRanges.DataBind()
         Catch ex As Exception
             WebMsgBox.ShowError(ex.Message, True)
         End Try

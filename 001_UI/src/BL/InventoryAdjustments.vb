@@ -114,13 +114,13 @@ Public Module InventoryAdjustments
 
     Public Function UpdateInventoryAfterProcessing(InventorySessionID As Integer) As Integer
         ' Sets Quantity to the counted value rather than adding the difference. Original 10 and
-        ' counted 7 gives 7, and running it twice gives the same result. Only posted details of
-        ' this session apply. If a product has several Inventory rows, each one gets the counted
-        ' quantity.
+        ' counted 7 gives 7, and running it twice gives the same result. Only posted, counted
+        ' details of this session apply. If a product has several Inventory rows, each one gets
+        ' the counted quantity.
         Dim query As String = " UPDATE Inventory set Inventory.Quantity = InventoryAdjustmentDetails.CountedQuantity, " & _
                               " Inventory.LastUpdatedDate = InventoryAdjustmentDetails.PostedDate " & _
                               " FROM Inventory, InventoryAdjustmentDetails WHERE InventoryAdjustmentDetails.ProductID = Inventory.ProductID " & _
-                              " AND InventoryAdjustmentDetails.IsPosted = 1 AND InventoryAdjustmentDetails.InventorySessionID = " & InventorySessionID
+                              " AND InventoryAdjustmentDetails.IsPosted = 1 AND InventoryAdjustmentDetails.IsCounted = 1 AND InventoryAdjustmentDetails.InventorySessionID = " & InventorySessionID
 
         Return Core.DDA.ExecuteNonQuery(query)
     End Function

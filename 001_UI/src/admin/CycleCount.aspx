@@ -4,7 +4,16 @@
     <telerik:RadAjaxManagerProxy ID="rampBuilding" runat="server" />
     <telerik:RadAjaxLoadingPanel ID="ralpRefresh" runat="server" />
     Keywords: <asp:TextBox ID="txtKeywords" runat="server" />
-    Brand: <asp:DropDownList ID="ddlBrands" runat="server"><asp:ListItem Value="">All</asp:ListItem></asp:DropDownList>
+    Brand: <asp:DropDownList ID="ddlBrands" runat="server" DataSourceID="odsBrands" DataTextField="BrandName" DataValueField="BrandID" AppendDataBoundItems="True"><asp:ListItem Value="">All</asp:ListItem></asp:DropDownList>
+    <asp:ObjectDataSource ID="odsBrands" runat="server" TypeName="UI.BL.Brands" SelectMethod="GetBrands">
+        <SelectParameters>
+            <asp:Parameter Name="searchFor" Type="String" DefaultValue="" />
+            <asp:Parameter Name="criteria" Type="String" DefaultValue="" />
+            <asp:Parameter Name="startRowIndex" Type="Int32" DefaultValue="0" />
+            <asp:Parameter Name="maximumRows" Type="Int32" DefaultValue="-1" />
+            <asp:Parameter Name="SortBy" Type="String" DefaultValue="BrandName" />
+        </SelectParameters>
+    </asp:ObjectDataSource>
     <asp:CheckBox ID="chkFrozen" runat="server" Text="Frozen" />
     <asp:CheckBox ID="chkProcessed" runat="server" Text="Processed" />
     <asp:Button ID="btnSearch" runat="server" Text="Search" />
