@@ -364,11 +364,9 @@ Public Module ImageFunctions
         Dim nPercentW As Single = 0
         Dim nPercentH As Single = 0
 
-        ' A zero Width or Height takes the other side's ratio, keeping the aspect ratio.
-        If Width = 0 Then Width = CInt(sourceWidth * Height / sourceHeight)
-        If Height = 0 Then Height = CInt(sourceHeight * Width / sourceWidth)
         nPercentW = CSng(Width) / CSng(sourceWidth)
         nPercentH = CSng(Height) / CSng(sourceHeight)
+        ' A zero Width or Height takes the other side's ratio, keeping the aspect ratio.
         If nPercentW = 0 Then
             nPercentW = nPercentH
         End If
@@ -379,6 +377,8 @@ Public Module ImageFunctions
         If nPercentH = nPercentW And nPercentW = 0 Then
             Return imgPhoto
         End If
+        If Width = 0 Then Width = CInt(sourceWidth * nPercentW)
+        If Height = 0 Then Height = CInt(sourceHeight * nPercentH)
 
         ' Uses the smaller ratio so the whole image fits, and the spare space is split evenly in
         ' BackColor. For example, 800x600 into 200x200 uses 0.25 and draws at 200x150, y = 25.
