@@ -48,6 +48,9 @@ Public Class DataTests
         Assert.That(DDA.Insert("Items", Item("a")), [Is].EqualTo(1))
         Assert.That(DDA.Insert("Items AS i", Item("b")), [Is].EqualTo(2))
         Assert.That(Names("SELECT Name FROM Items ORDER BY ID"), [Is].EqualTo({"a", "b"}))
+        Dim added = New Date(2026, 1, 2, 3, 4, 5)
+        DDA.Insert("Items", New Dictionary(Of String, Object) From {{"Name", "c"}, {"Added", added}})
+        Assert.That(DDA.ExecuteScalar("SELECT Added FROM Items WHERE Name = 'c'"), [Is].EqualTo(added), "the time of day is kept")
     End Sub
 
     <Test>
@@ -113,6 +116,7 @@ Public Class DataTests
         Assert.That(BRALEVO.Helpers.Core.ToListOfFirstColumn(DDA.SelectDataPaginated("SELECT Name FROM Items WHERE Qty >= @Min", 1, 2, "Name DESC", p)), [Is].EqualTo({"c", "b"}))
         Assert.That(DDA.SelectDataCount("SELECT * FROM Items WHERE Qty >= @Min", p), [Is].EqualTo(3))
         Assert.That(DDA.SelectDataCount("SELECT * FROM Items"), [Is].EqualTo(4))
+        Assert.That(DDA.SelectDataCount("SELECT * FROM Wanted", CType(Nothing, Dictionary(Of String, Object)), "CREATE TEMP TABLE Wanted AS SELECT Name FROM Items WHERE Qty < 99;"), [Is].EqualTo(2), "the pre-SQL runs")
         Dim query As New SQLQuery With {.SQL = "SELECT Name FROM Items WHERE Qty >= @Min", .Parameters = p, .SortBy = "Name"}
         Assert.That(BRALEVO.Helpers.Core.ToListOfFirstColumn(DDA.SelectDataPaginated(query, 0, 2)), [Is].EqualTo({"b", "c"}))
         Assert.That(DDA.SelectDataCount(query), [Is].EqualTo(3))
@@ -137,6 +141,18 @@ Public Class DataTests
         DDA.CommitTransaction()
         Assert.That(DDA.CommitTransaction(), [Is].False)
         Assert.That(Names("SELECT Name FROM Items ORDER BY ID"), [Is].EqualTo({"kept", "also kept", "nested"}))
+    End Sub
+
+    <Test>
+    Public Sub CommandsTakeTheConfiguredTimeoutAndCloseTheirConnectionOnAnError()
+        Dim helper As New DBHelper("Data")
+        Assert.That(helper.GetCommand("SELECT 1", Nothing, Nothing).CommandTimeout, [Is].EqualTo(77))
+        Dim runs As New List(Of Action(Of Common.DbCommand)) From {Sub(c) helper.ExecuteScalar(c), Sub(c) helper.ExecuteNonQuery(c), Sub(c) helper.ExecuteReader(c)}
+        For Each run In runs
+            Dim cmd = helper.GetCommand("SELECT * FROM Missing", Nothing, Nothing)
+            Assert.That(Sub() run(cmd), Throws.Exception)
+            Assert.That(cmd.Connection.State, [Is].EqualTo(ConnectionState.Closed))
+        Next
     End Sub
 
     <Test>
@@ -177,6 +193,9 @@ Public Class DataTests
         exporter.DataTable2CSV(table, path, ".")
         Assert.That(exporter.CSV2DataTable(path, ".").Rows(1)("Size"), [Is].EqualTo("3"))
         Assert.That(Exporter.ExportTableToCSV(table, True), Does.Contain("""1|2"""))
+        IO.File.WriteAllText(path, "Name.Size" & vbLf & "d" & vbLf & vbLf & "e.5" & vbLf)
+        Assert.That(exporter.CSV2DataTable(path, ".").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & "=" & r(1).ToString), [Is].EqualTo({"d=", "=", "e=5"}), "short and blank lines")
+        Assert.That(exporter.CSVString2DataTable("a;b" & vbLf & "1", ";").Rows(0)("a"), [Is].EqualTo("1"))
     End Sub
 
     <Test>
@@ -185,5 +204,10 @@ Public Class DataTests
         Assert.That(ApplicationConfiguration.DirectDataAccessConfiguration.DefaultTenantConnectionString.Name, [Is].EqualTo("Tenant"))
         Assert.That(ApplicationConfiguration.MultiTenantConfiguration.ForceSingleTenant, [Is].True)
         Assert.That(ApplicationConfiguration.MultiTenantConfiguration.ConnectionStringParserSettings.DatabaseNameKey, [Is].EqualTo("Initial Catalog"))
+        Dim doc As New Xml.XmlDocument()
+        doc.LoadXml("<Data Kind=""DateTime"" />")
+        Dim kind As Integer
+        ConfigurationParserHelper.GetEnumValue(doc.DocumentElement, "Kind", GetType(DbType), kind)
+        Assert.That(kind, [Is].EqualTo(CInt(DbType.DateTime)))
     End Sub
 End Class

@@ -148,6 +148,17 @@ Public Class HelpersTests
         Assert.That(New DataTable().FirstOrNothing, [Is].Null)
     End Sub
 
+    ''' <summary>A stream that gives at most two bytes a read, as a network stream may.</summary>
+    Private Class TrickleStream
+        Inherits IO.MemoryStream
+        Public Sub New(bytes As Byte())
+            MyBase.New(bytes)
+        End Sub
+        Public Overrides Function Read(buffer As Byte(), offset As Integer, count As Integer) As Integer
+            Return MyBase.Read(buffer, offset, Math.Min(count, 2))
+        End Function
+    End Class
+
     <Test>
     Public Sub FilesAndPaths()
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath, "helpers-" & Guid.NewGuid.ToString("N"))
@@ -156,6 +167,7 @@ Public Class HelpersTests
         Assert.That(Core.SaveToFile({1, 2, 3}, file), [Is].True)
         Assert.Throws(Of Exception)(Sub() Core.SaveToFile({9}, file))
         Assert.That(Core.ReadFile(file), [Is].EqualTo(New Byte() {1, 2, 3}))
+        Assert.That(Core.StreamToBytes(New TrickleStream({1, 2, 3, 4, 5})), [Is].EqualTo(New Byte() {1, 2, 3, 4, 5}), "a stream that gives two bytes a read")
         Assert.That(Core.PathExists(file, 2000), [Is].True)
         Assert.That(Core.PathExists(file & ".missing", 2000), [Is].False)
         IO.File.WriteAllBytes(IO.Path.Combine(folder, "a_1.txt"), {1})
@@ -190,6 +202,8 @@ Public Class HelpersTests
             Assert.That(ImageFunctions.CropImage(image, 40, 40, ImageFunctions.AnchorPosition.Top).Size, [Is].EqualTo(New Size(40, 40)))
             Assert.That({ImageFunctions.ResizeImage(image, 100, 0).Size, ImageFunctions.CropImage(image, 0, 50, ImageFunctions.AnchorPosition.Left).Size}, [Is].EqualTo({New Size(100, 50), New Size(100, 50)}), "a zero side")
             Assert.That(ImageFunctions.ResizeAndCropAndCenter(image, 30, 30).Size, [Is].EqualTo(New Size(30, 30)))
+            Assert.That(CType(ImageFunctions.ResizeAndCropAndCenter(image, 60, 20), Bitmap).GetPixel(2, 10).A, [Is].EqualTo(255), "a box wider than the source is filled")
+            Assert.That(CType(ImageFunctions.ResizeImage(image, 100, 100), Bitmap).GetPixel(50, 5).A, [Is].EqualTo(0), "the padding is transparent")
             Assert.That(ImageFunctions.DrawReflection(image, Color.White, 255).Size, [Is].EqualTo(New Size(200, 200)))
             Using g = Graphics.FromImage(image)
                 g.Clear(Color.Blue)
@@ -224,7 +238,19 @@ Public Class HelpersTests
         Assert.That({"users", "promotions", "series", "fish"}.Select(AddressOf Pingularizer.Core.ToSingular), [Is].EqualTo({"user", "promotion", "series", "fish"}))
         Dim london As New Geography.GeoLocationPoint(51.5074, -0.1278), paris As New Geography.GeoLocationPoint(48.8566, 2.3522)
         Assert.That(Geography.GeoHelper.CalculateDistanceUsingHaversine(london, paris, "K"c), [Is].EqualTo(344).Within(2))
+        Dim aarhus As New Geography.GeoLocationPoint(56.4331, 10.0)
+        Assert.That(Geography.GeoHelper.CalculateDistance1(aarhus, New Geography.GeoLocationPoint(56.4331, 10.0), "K"c), [Is].EqualTo(0), "one point twice")
         Assert.That(Geography.GeoHelper.IsGeoLocationValid("91", "0"), [Is].False)
+    End Sub
+
+    <Test>
+    Public Sub QRCodesOfEveryVersion()
+        Dim encode = GetType(Core).Assembly.GetType("BRALEVO.Helpers.QRCode.HelperFunctions").GetMethod("Encode", {GetType(String), GetType(Byte), GetType(Integer)})
+        Dim code = Function(text As String, version As Byte) CStr(encode.Invoke(Nothing, {text, version, 1}))
+        Assert.That(code("Hi", 0).Split(ChrW(10)).Length, [Is].EqualTo(11), "a short text in a version 1 symbol, 21 modules")
+        Dim text300 = New String("a"c, 300)
+        Assert.That(code(text300, 0).Split(ChrW(10)).Length, [Is].EqualTo(31), "version 11, 61 modules")
+        Assert.That(code(text300, 11), [Is].EqualTo(code(text300, 0)), "a fixed version 11 writes the length as the search does")
     End Sub
 
     <Test>
@@ -241,9 +267,11 @@ Public Class HelpersTests
     <Test>
     Public Sub SqlServerAdministrationScripts()
         Dim sql As New SaaS.SqlServer(SaaS.SqlServer.SqlServerVersions.Version2008)
-        Assert.That(sql.PerformBackup_GetSQL("/b/shop.bak", "Shop"), Does.Contain("BACKUP DATABASE [Shop]").And.Contain("TO DISK = N'/b/shop.bak'"))
+        Assert.That(sql.PerformBackup_GetSQL("/b/shop.bak", "Shop"), Does.Contain("SET @database = N'Shop'").And.Contain("SET @path = N'/b/shop.bak'").And.Contain("BACKUP DATABASE @database"))
+        Assert.That(sql.PerformBackup_GetSQL("/b/o'neil.bak", "O'Neil shop"), Does.Contain("N'O''Neil shop'").And.Contain("N'/b/o''neil.bak'"))
         Dim restore = sql.PerformRestore_GetSQL("/b/shop.bak", "Shop2", "/data/")
-        Assert.That(restore, Does.Contain("RESTORE DATABASE [Shop2]").And.Contain("'/data/Shop2.mdf'").And.Contain("TDEThumbprint").And.Not.Contain("<"))
+        Assert.That(restore, Does.Contain("SET @database = N'Shop2'").And.Contain("SET @target = N'/data/Shop2'").And.Contain("RESTORE DATABASE @database").And.Contain("TDEThumbprint").And.Not.Contain("<"))
+        Assert.That(sql.PerformRestore_GetSQL("/b/o'neil.bak", "O'Neil", "/data"), Does.Contain("N'O''Neil'").And.Contain("N'/data/O''Neil'").And.Contain("N'/b/o''neil.bak'"))
         Assert.That(New SaaS.SqlServer(SaaS.SqlServer.SqlServerVersions.Version2005).PerformRestore_GetSQL("/b/x.bak", "X", "/d"), Does.Not.Contain("TDEThumbprint"))
         Assert.That(sql.CreateLogin_GetSQL("shop]user", "p'w"), Does.Contain("CREATE LOGIN [shop]]user] WITH PASSWORD = 'p''w'"))
     End Sub

@@ -650,8 +650,9 @@ Public Module Core
 
     Public Function ToDataTable(ByVal reader As IDataReader) As DataTable
         Dim returnValue As New DataTable
-        returnValue.Load(reader)
-        reader.Dispose()
+        Using reader
+            returnValue.Load(reader)
+        End Using
         Return returnValue
     End Function
 
@@ -757,7 +758,7 @@ Public Module Core
         ext = ext.ToLower
         If Not ext.StartsWith(".") Then ext = "." & ext
         If _contentTypes.ContainsKey(ext) Then Return _contentTypes(ext)
-        Return "application/" + ext
+        Return "application/" + ext.Substring(1)
     End Function
 
     Public Function ToDataURI(ByVal contentType As String, inp() As Byte) As String
@@ -769,7 +770,13 @@ Public Module Core
 
     Public Function StreamToBytes(ByVal input As Stream) As Byte()
         Dim returnValue(input.Length - 1) As Byte
-        input.Read(returnValue, 0, returnValue.Length)
+        ' A stream may give fewer bytes than asked for on each read.
+        Dim count As Integer = 0
+        Do While count < returnValue.Length
+            Dim read As Integer = input.Read(returnValue, count, returnValue.Length - count)
+            If read = 0 Then Exit Do
+            count += read
+        Loop
         input.Close()
         Return returnValue
     End Function
@@ -838,12 +845,14 @@ Public Module Core
     Public ReadOnly Property HtmlWords As Dictionary(Of String, String)
         Get
             If _htmlWords Is Nothing Then
-                _htmlWords = New Dictionary(Of String, String)
-                SyncLock _htmlWords
-                    _htmlWords.Add("&nbsp;", " ")
-                    _htmlWords.Add("&copy;", "copyright")
-                    _htmlWords.Add("&amp;", "&")
+                ' Filled before it is shared, so another thread never reads a half-filled dictionary.
+                Dim words As New Dictionary(Of String, String)
+                SyncLock words
+                    words.Add("&nbsp;", " ")
+                    words.Add("&copy;", "copyright")
+                    words.Add("&amp;", "&")
                 End SyncLock
+                _htmlWords = words
             End If
             Return _htmlWords
         End Get
@@ -903,7 +912,7 @@ Public Module Core
     Public Function Serialize_XML(obj As Object, objType As Type) As String
         Dim objSerializer As XmlSerializer
         Using sw As New StringWriter()
-            objSerializer = XmlSerializer.FromTypes(New Type() {objType})(0)
+            objSerializer = New XmlSerializer(objType)
             objSerializer.Serialize(sw, obj)
 
             Return sw.ToString()
@@ -914,7 +923,7 @@ Public Module Core
         Using sr = New StringReader(xml)
             Using xmlReader = New XmlTextReader(sr)
                 xmlReader.XmlResolver = Nothing
-                Dim objSerializer = XmlSerializer.FromTypes(New Type() {objType})(0)
+                Dim objSerializer = New XmlSerializer(objType)
                 Return objSerializer.Deserialize(xmlReader)
             End Using
         End Using

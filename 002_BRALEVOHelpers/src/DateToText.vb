@@ -107,7 +107,7 @@ Public Module DateToText
                 result = "a minute"
             Case Is < 2700
                 result = Convert.ToString(ts.Minutes) & " minutes"
-            Case Is < 5400
+            Case Is < 7200
                 result = "an hour"
             Case Is < 86400
                 result = Convert.ToString(ts.Hours) & " hours"

@@ -175,9 +175,9 @@ Public Module ImageFunctions
             destHeight = height
             destWidth = CInt(sourceWidth / (sourceHeight / height))
         Else
-            ' Chooses by source orientation: landscape fills the height, portrait fills the width.
+            ' A source wider in ratio than the box fills the height, any other fills the width.
             ' For example, 800x600 into 200x200 draws at 267x200, x = -34.
-            If sourceWidth > sourceHeight Then
+            If sourceWidth * height > sourceHeight * width Then
                 destHeight = height
                 destWidth = CInt(sourceWidth / (sourceHeight / height))
             Else
@@ -211,6 +211,7 @@ Public Module ImageFunctions
         g.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
         ' Draw the image on the canvas at the prescribed x and y coords.
         g.DrawImage(image, destinationX, destinationY, destWidth, destHeight)
+        g.Dispose()
 
         ' High Quality Setting ulitilze image encoding
         Dim encondingJpeg = ImageCodecInfo.GetImageEncoders()
@@ -395,7 +396,8 @@ Public Module ImageFunctions
         destHeight = CInt(sourceHeight * nPercent)
 
         'Change
-        Dim bmPhoto As Bitmap = New Bitmap(Width, Height, Imaging.PixelFormat.Format24bppRgb)
+        ' With an alpha channel, so the default Transparent back colour stays transparent.
+        Dim bmPhoto As Bitmap = New Bitmap(Width, Height, Imaging.PixelFormat.Format32bppArgb)
         If imgPhoto.HorizontalResolution > 0 Then bmPhoto.SetResolution(imgPhoto.HorizontalResolution, imgPhoto.VerticalResolution)
         Dim grPhoto As Graphics = Graphics.FromImage(bmPhoto)
         grPhoto.Clear(BackColor)
@@ -474,11 +476,13 @@ Public Module ImageFunctions
 
             Dim reflRect As Rectangle = New Rectangle(destinationRectangle.X, destinationRectangle.Y, destinationRectangle.Width, destinationRectangle.Height * _Reflectivity / 255)
             destinationGraphics.DrawImage(reflectionBitmap, reflRect)
+            reflectionBitmap.Dispose()
 
             ' Angle 90 runs the gradient top to bottom, from background at alpha 255 -
             ' _Reflectivity to solid background, fading the reflection out.
             Dim linearGradientBrush As Drawing2D.LinearGradientBrush = New Drawing2D.LinearGradientBrush(reflRect, System.Drawing.Color.FromArgb(255 - _Reflectivity, _BackgroundColor), _BackgroundColor, 90, False)
             destinationGraphics.FillRectangle(linearGradientBrush, reflRect)
+            linearGradientBrush.Dispose()
         End Using
 
         Return destinationBitmap

@@ -12,10 +12,11 @@ Public Module MSMQ
         If Not MessageQueue.Exists(queue.ToString) Then
             Dim newMessageQueue = MessageQueue.Create(queue.ToString)
             newMessageQueue.SetPermissions("Everyone", MessageQueueAccessRights.GenericRead Or MessageQueueAccessRights.GenericWrite)
+            ' The label is the queue's own property: given once, when the queue is made.
+            newMessageQueue.Label = Label
             newMessageQueue.Dispose()
         End If
         Dim qf As New MessageQueue(queue.ToString, accessMode)
-        qf.Label = Label
         ' The formatter only knows String, so received bodies deserialize as text.
         qf.Formatter = New XmlMessageFormatter(New Type() {GetType(String)})
         Return qf

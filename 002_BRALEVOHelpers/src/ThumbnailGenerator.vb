@@ -52,6 +52,7 @@ Public Class ThumbnailGenerator
         Myg.PixelOffsetMode = System.Drawing.Drawing2D.PixelOffsetMode.HighQuality
         Myg.CompositingQuality = System.Drawing.Drawing2D.CompositingQuality.HighQuality
         Myg.DrawImage(MyImage, x, y, mysuite, mysuite2)
+        Myg.Dispose()
 
         Dim myEncoders() As ImageCodecInfo = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders
         Dim myEncoderParameters As EncoderParameters = New EncoderParameters(1)
@@ -103,6 +104,7 @@ Public Class ThumbnailGenerator
             ' The white fill shows through transparent source pixels.
             g.FillRectangle(Brushes.White, 0, 0, lnNewWidth, lnNewHeight)
             g.DrawImage(loBMP, 0, 0, lnNewWidth, lnNewHeight)
+            g.Dispose()
 
             ' The source is disposed on success, so the caller must not use loBMP after this call.
             loBMP.Dispose()
@@ -119,7 +121,10 @@ Public Class ThumbnailGenerator
         ' Loading is outside the overload's Try, so a missing or unreadable file throws to the
         ' caller.
         Dim loBMP As New Bitmap(lcFilename)
-        Return CreateThumbnail(loBMP, lnWidth, lnHeight)
+        Dim bmpOut As Bitmap = CreateThumbnail(loBMP, lnWidth, lnHeight)
+        ' The overload disposes the loaded bitmap only on success; this one loaded it, so it frees it on failure too.
+        If bmpOut Is Nothing Then loBMP.Dispose()
+        Return bmpOut
     End Function
 
 End Class

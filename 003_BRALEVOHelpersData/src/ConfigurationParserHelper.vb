@@ -30,6 +30,7 @@ Public Class ConfigurationParserHelper
                 Throw New ConfigurationErrorsException(" Invalid Value. """ & _attributeNode.Value & """ is not a valid value for this property. Valid values can be " & BRALEVO.Helpers.Core.Concat([Enum].GetNames(_enumType), _
                  """", """", " or ", Nothing) & ".")
             End If
+            _val = CInt([Enum].Parse(_enumType, _attributeNode.Value))
         End If
         Return _attributeNode
     End Function

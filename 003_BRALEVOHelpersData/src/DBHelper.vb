@@ -152,10 +152,10 @@ Public Class DBHelper
         cmd.Transaction = transaction
         cmd.Connection = conn
 
-        ' check web.config for the default value for CommantTimeout
+        ' check web.config for the default value for CommantTimeout; ValidateCommand applies it as DefaultTimeout
         Dim t As String = ValueOrDefault(GetAppSetting("BRALEVO.Helpers.Data.DefaultCommandTimeout"), "").ToString()
         If IsNumeric(t) Then
-            cmd.CommandTimeout = CInt(t)
+            DefaultTimeout = CInt(t)
         End If
 
         ' At this point CommandType still holds whatever the provider set, so in practice the type
@@ -214,10 +214,14 @@ Public Class DBHelper
         SetActiveSQLType(cmd.CommandText, IIf(cmd.CommandType = CommandType.StoredProcedure, SQLCommandTypes.COMPLEX, Nothing))
         ValidateCommand(cmd)
         OpenConnection(cmd.Connection)
-        Dim o As Object = cmd.ExecuteScalar()
-        ' With autoCloseConnection False, the connection stays open for later commands and the
-        ' caller must close it.
-        If autoCloseConnection Then CloseConnection(cmd.Connection)
+        Dim o As Object
+        Try
+            o = cmd.ExecuteScalar()
+        Finally
+            ' With autoCloseConnection False, the connection stays open for later commands and the
+            ' caller must close it. With it, the connection closes on an error too.
+            If autoCloseConnection Then CloseConnection(cmd.Connection)
+        End Try
         Return o
     End Function
 
@@ -229,19 +233,29 @@ Public Class DBHelper
         SetActiveSQLType(cmd.CommandText, IIf(cmd.CommandType = CommandType.StoredProcedure, SQLCommandTypes.COMPLEX, Nothing))
         ValidateCommand(cmd)
         OpenConnection(cmd.Connection)
-        If autoCloseConnection Then
-            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
-        Else
-            Return cmd.ExecuteReader()
-        End If
+        Try
+            If autoCloseConnection Then
+                Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
+            Else
+                Return cmd.ExecuteReader()
+            End If
+        Catch
+            ' No reader was made to close the connection, so it is closed here.
+            If autoCloseConnection Then CloseConnection(cmd.Connection)
+            Throw
+        End Try
     End Function
 
     Public Function ExecuteNonQuery(cmd As DbCommand, Optional ByVal autoCloseConnection As Boolean = True) As Integer
         SetActiveSQLType(cmd.CommandText, IIf(cmd.CommandType = CommandType.StoredProcedure, SQLCommandTypes.COMPLEX, Nothing))
         ValidateCommand(cmd)
         OpenConnection(cmd.Connection)
-        Dim o = cmd.ExecuteNonQuery()
-        If autoCloseConnection Then CloseConnection(cmd.Connection)
+        Dim o As Integer
+        Try
+            o = cmd.ExecuteNonQuery()
+        Finally
+            If autoCloseConnection Then CloseConnection(cmd.Connection)
+        End Try
         Return o
     End Function
 

@@ -237,14 +237,14 @@ Public Class DirectDataAccess
     ''' <param name="isolationLevel">Isolation Level to use. Read UnCommitted is the least strict. Serialised is the most strict.</param>
     ''' <remarks></remarks>
     Public Function BeginTransaction(Optional ByVal isolationLevel As IsolationLevel = System.Data.IsolationLevel.ReadCommitted) As DbTransaction
-        ' Only the first BeginTransaction opens the shared connection. Later calls begin
-        ' another transaction on that same connection, and the newest one becomes
-        ' CurrentTransaction.
+        ' Only the first BeginTransaction opens the shared connection and begins the transaction.
+        ' A connection holds one transaction at a time, so later calls join it: each is listed
+        ' again and needs its own commit or rollback.
         If Me.TransactedConnection Is Nothing Then
             TransactedConnection = Me.GetConnection
             db.OpenConnection(TransactedConnection)
         End If
-        CurrentTransaction = TransactedConnection.BeginTransaction(isolationLevel)
+        If CurrentTransaction Is Nothing Then CurrentTransaction = TransactedConnection.BeginTransaction(isolationLevel)
         listOfTransactions.Add(CurrentTransaction)
         Return CurrentTransaction
     End Function
@@ -255,13 +255,16 @@ Public Class DirectDataAccess
     ''' <remarks></remarks>
     Function CommitTransaction() As Boolean
         If CurrentTransaction IsNot Nothing Then
-            CurrentTransaction.Commit()
+            ' A joined begin only counts down; the outermost commit commits.
             listOfTransactions.Remove(CurrentTransaction)
-            CurrentTransaction.Dispose()
+            If Not listOfTransactions.Contains(CurrentTransaction) Then
+                CurrentTransaction.Commit()
+                CurrentTransaction.Dispose()
+            End If
             CurrentTransaction = Nothing
             ' When the last tracked transaction ends, the shared connection is disposed and
             ' cleared, so the next GetConnection asks the helper for a fresh one. Otherwise
-            ' the previously begun transaction becomes current again.
+            ' the joined transaction stays current.
             If listOfTransactions.Count = 0 Then
                 TransactedConnection.Dispose()
                 TransactedConnection = Nothing
@@ -281,8 +284,10 @@ Public Class DirectDataAccess
     ''' <remarks></remarks>
     Function RollbackTransaction() As Boolean
         If CurrentTransaction IsNot Nothing Then
+            ' As on SQL Server, a rollback at any depth rolls back the whole transaction and
+            ' ends every begin that joined it.
             CurrentTransaction.Rollback()
-            listOfTransactions.Remove(CurrentTransaction)
+            listOfTransactions.RemoveAll(Function(t) t Is CurrentTransaction)
             CurrentTransaction.Dispose()
             CurrentTransaction = Nothing
             ' Same bookkeeping as commit: with no transactions left, the shared connection is
@@ -966,7 +971,7 @@ Public Class DirectDataAccess
     ''' <returns>No of records returned</returns>
     ''' <remarks></remarks>
     Public Function SelectDataCount(ByVal sql As String, ByVal params As Dictionary(Of String, Object), Optional ByVal preSQL As String = "", Optional ByVal postSQL As String = "") As Integer
-        If params Is Nothing Then Return SelectDataCount(sql, "", "")
+        If params Is Nothing Then Return SelectDataCount(sql, preSQL, postSQL)
         Dim cmd As DbCommand
         Dim ret As Integer
         Dim r As New Random
@@ -1031,7 +1036,7 @@ Public Class DirectDataAccess
                 htDBType.Add(GetType(Boolean), DbType.Boolean)
                 htDBType.Add(GetType(Byte), DbType.Byte)
                 htDBType.Add(GetType(Byte()), DbType.Binary)
-                htDBType.Add(GetType(DateTime), DbType.Date)
+                htDBType.Add(GetType(DateTime), DbType.DateTime)
                 htDBType.Add(GetType(DateTimeOffset), DbType.DateTimeOffset)
                 htDBType.Add(GetType(Decimal), DbType.Decimal)
                 htDBType.Add(GetType(Double), DbType.Double)
@@ -1155,9 +1160,8 @@ Public Class DirectDataAccess
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                ' This only drops the helper reference. Every begun transaction should be
-                ' committed or rolled back before disposing, because the shared connection is
-                ' released only by the last commit or rollback.
+                ' A transaction still open is rolled back with its shared connection.
+                If TransactedConnection IsNot Nothing Then TransactedConnection.Dispose()
                 db = Nothing
             End If
         End If

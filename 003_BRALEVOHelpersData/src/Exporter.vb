@@ -101,7 +101,8 @@ Public Class Exporter
                         Dim row As DataRow = returnValue.NewRow()
 
                         'Fill row values
-                        For i As Integer = 0 To returnValue.Columns.Count - 1
+                        ' A short or blank line fills only the fields it has.
+                        For i As Integer = 0 To Math.Min(returnValue.Columns.Count, fields.Length) - 1
                             fields(i) = fields(i).Trim()
                             fields(i) = fields(i).Replace("""", "") 'replace double quotes
                             row(i) = fields(i)
@@ -172,7 +173,8 @@ Public Class Exporter
                 Dim row As DataRow = returnValue.NewRow()
 
                 'Fill row values
-                For i As Integer = 0 To returnValue.Columns.Count - 1
+                ' A short or blank line fills only the fields it has.
+                For i As Integer = 0 To Math.Min(returnValue.Columns.Count, fields.Length) - 1
                     fields(i) = fields(i).Trim()
                     fields(i) = fields(i).Replace("""", "") 'replace double quotes
                     row(i) = fields(i)

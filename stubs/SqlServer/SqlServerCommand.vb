@@ -52,6 +52,8 @@ Public Class SqlServerCommand
             If p.Direction = ParameterDirection.Input OrElse p.Direction = ParameterDirection.InputOutput Then
                 Dim sp = _inner.Parameters.AddWithValue(If(p.ParameterName.StartsWith("@"), p.ParameterName, "@" & p.ParameterName), If(p.Value, DBNull.Value))
                 If TryCast(p, SqlServerParameter)?.DbTypeSet Then sp.DbType = p.DbType
+                ' SQL Server's date type keeps no time of day.
+                If sp.DbType = DbType.Date AndAlso TypeOf sp.Value Is Date Then sp.Value = CDate(sp.Value).Date
             End If
         Next
         _inner.Connection = _connection.Inner

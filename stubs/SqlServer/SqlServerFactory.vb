@@ -85,9 +85,14 @@ Public Class SqlServerConnection
         Inner.ChangeDatabase(databaseName)
     End Sub
 
+    Private _transaction As SqliteTransaction
+
     Protected Overrides Function BeginDbTransaction(isolationLevel As IsolationLevel) As DbTransaction
-        ' Mono.Data.Sqlite nests: an inner begin joins the open transaction, and only the outermost commit ends it.
-        Return Inner.BeginTransaction(isolationLevel)
+        ' SQL Server refuses a second transaction on a connection while one is open (Mono.Data.Sqlite would nest it);
+        ' a transaction's Connection is Nothing once it is committed or rolled back.
+        If _transaction?.Connection IsNot Nothing Then Throw New InvalidOperationException("SqlConnection does not support parallel transactions.")
+        _transaction = Inner.BeginTransaction(isolationLevel)
+        Return _transaction
     End Function
 
     Protected Overrides Function CreateDbCommand() As DbCommand

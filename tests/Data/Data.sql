@@ -4,6 +4,7 @@ CREATE TABLE Items (
     Name NVARCHAR(50) NOT NULL,
     Qty INT NULL,
     ParentID INT NULL,
+    Added DATETIME NULL,
     IsActive BIT NOT NULL DEFAULT 1
 )
 GO

@@ -74,7 +74,8 @@ Public Module GeoHelper
 
         Dim theta As Double = FromPoint.Longitude - ToPoint.Longitude
         Dim dist As Double = Math.Sin(DegreeToRadian(FromPoint.Latitude)) * Math.Sin(DegreeToRadian(ToPoint.Latitude)) + Math.Cos(DegreeToRadian(FromPoint.Latitude)) * Math.Cos(DegreeToRadian(ToPoint.Latitude)) * Math.Cos(DegreeToRadian(theta))
-        dist = Math.Acos(dist)
+        ' Rounding can put the cosine of two equal points a little above 1, where Acos gives NaN.
+        dist = Math.Acos(Math.Min(dist, 1))
         dist = RadianToDegree(dist)
         ' Degrees of arc times 60 give nautical miles, and times 1.1515 statute miles, so 1 degree
         ' is about 69.09 miles.

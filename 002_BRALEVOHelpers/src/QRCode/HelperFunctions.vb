@@ -180,7 +180,8 @@ Namespace QRCode
 			Static eccWords As Integer()() = New Integer()() {New Integer() {0}, New Integer() {0, 7, 10, 15}, New Integer() {0, 17}, New Integer() {0, 13, 22}}
 
 			'find minimum size
-			For qrcodeVersion = qrcodeVersion To 40
+			'version 0 (auto) starts the search at version 1
+			For qrcodeVersion = Math.Max(qrcodeVersion, CByte(1)) To 40
 				'size of the symbol
 				alignDist = CByte(17 + 4 * qrcodeVersion)
 				If qrcodeVersion > 1 Then
@@ -214,7 +215,7 @@ Namespace QRCode
 				End If
 
 				'the length field grows at versions 10 and 27
-				If qrcodeVersion = 10 Or qrcodeVersion = 27 Then lenIndex += 1
+				lenIndex = CByte(If(qrcodeVersion < 10, 0, If(qrcodeVersion < 27, 1, 2)))
 				'bytes needed for mode, length and data
 				numRem = CInt(Math.Ceiling((dataCodeWordLen + lengthBits(minMode)(lenIndex)) / 8))
 
@@ -625,7 +626,7 @@ Namespace QRCode
 				Next
 
 				For x = 1 To alignDist - 1
-					pen = EvalMatrix(y)(0)
+					pen = EvalMatrix(y)(x)
 					For mask = 0 To 7
 						vert(mask) += pen And 1
 						pen >>= 1
@@ -646,7 +647,7 @@ Namespace QRCode
 								If ((pen And 1) = 1) AndAlso (MatrixModule(mask)(c)(0) = MatrixModule(mask)(c)(1)) AndAlso ((3 * MatrixModule(mask)(c)(0)) = MatrixModule(mask)(c)(2)) AndAlso (MatrixModule(mask)(c)(0) = MatrixModule(mask)(c)(3)) AndAlso (MatrixModule(mask)(c)(0) = MatrixModule(mask)(c)(4)) Then
 									Sum(mask) += 40
 								End If
-								For i = 0 To 3
+								For i = 3 To 0 Step -1
 									MatrixModule(mask)(c)(i + 1) = MatrixModule(mask)(c)(i)
 								Next
 								MatrixModule(mask)(c)(0) = 1

@@ -25,8 +25,9 @@ Public Class SqlServer
         Using rs As New System.IO.StreamReader(asm.GetManifestResourceStream(resourceName))
             sqlQuery = rs.ReadToEnd
 
-            sqlQuery = sqlQuery.Replace("<DATABASE_TO_BACKUP>", DatabaseName)
-            sqlQuery = sqlQuery.Replace("<PATH_TO_BACKUP_WITH_FILEEXTENSION>", BackupPathWithFileName)
+            ' The script holds each value in a string literal, so its quotes are doubled.
+            sqlQuery = sqlQuery.Replace("<DATABASE_TO_BACKUP>", If(DatabaseName, "").Replace("'", "''"))
+            sqlQuery = sqlQuery.Replace("<PATH_TO_BACKUP_WITH_FILEEXTENSION>", If(BackupPathWithFileName, "").Replace("'", "''"))
         End Using
 
         Return sqlQuery
@@ -46,9 +47,10 @@ Public Class SqlServer
         Using rs As New System.IO.StreamReader(asm.GetManifestResourceStream(resourceName))
             sqlQuery = rs.ReadToEnd
 
-            sqlQuery = sqlQuery.Replace("<RESTORE_TO_DATABASENAME>", RestoreToDatabaseName)
-            sqlQuery = sqlQuery.Replace("<PATH_TO_RESTORE_WITHOUT_FILEEXTENSION>", RestorePath.TrimEnd("/\".ToCharArray) & "/" & RestoreToDatabaseName)
-            sqlQuery = sqlQuery.Replace("<PATH_TO_BACKUP_WITH_FILEEXTENSION>", BackupFilePath)
+            ' The script holds each value in a string literal, so its quotes are doubled.
+            sqlQuery = sqlQuery.Replace("<RESTORE_TO_DATABASENAME>", If(RestoreToDatabaseName, "").Replace("'", "''"))
+            sqlQuery = sqlQuery.Replace("<PATH_TO_RESTORE_WITHOUT_FILEEXTENSION>", (RestorePath.TrimEnd("/\".ToCharArray) & "/" & RestoreToDatabaseName).Replace("'", "''"))
+            sqlQuery = sqlQuery.Replace("<PATH_TO_BACKUP_WITH_FILEEXTENSION>", If(BackupFilePath, "").Replace("'", "''"))
         End Using
 
         Return sqlQuery
