@@ -38,10 +38,10 @@ Public Class ShopTests
     <Test>
     Public Sub U01_HomeShowsCategoriesAndProductTiles()
         Dim html = Site.Get("admin/Categories.aspx")
-        Site.Post("admin/Categories.aspx", html, Fields("txtCategoryName", "Labels", "btnSave", "Save"))
+        Site.Post("admin/Categories.aspx", html, Fields("txtCategoryName", "Tags & Labels", "btnSave", "Save"))
         html = Site.Get("Home.aspx")
-        Assert.That(html, Does.Contain("<option value=''>Tapes</option><option value=''>Labels</option>").Or.Contain("<option value=''>Labels</option><option value=''>Tapes</option>"))
-        Assert.That(html, Does.Contain("</span>Labels</a></li>"))
+        Assert.That(html, Does.Match("<option value='\d+'>Tags &amp; Labels</option><option value='1'>Tapes</option>"))
+        Assert.That(html, Does.Contain("</span>Tags &amp; Labels</a></li>"))
         Assert.That(html, Does.Contain("src='img/products/tape-red.jpg'"))
         Assert.That(html, Does.Contain("<span class='special-price'>$5.25</span>  </div>  <h2 class='product-name'><a href='#'>Blue tape</a>"))
     End Sub
@@ -105,7 +105,8 @@ Public Class ShopTests
         Dim html = Site.Get("admin/ProductInventory.aspx")
         Dim red = Text.RegularExpressions.Regex.Match(html, "<option value=""(\d+)"">Red tape").Groups(1).Value
         Dim blue = Text.RegularExpressions.Regex.Match(html, "<option value=""(\d+)"">Blue tape").Groups(1).Value
-        html = Site.Post("admin/ProductInventory.aspx", html, Fields("ddlProducts", red, "txtQuantity", "12", "btnSave", "Save"))
+        html = Site.Post("admin/ProductInventory.aspx", html, Fields("ddlProducts", red, "txtQuantity", "5", "btnSave", "Save"))
+        html = Site.Post("admin/ProductInventory.aspx", html, Fields("ddlProducts", red, "txtQuantity", "7", "btnSave", "Save"))
         Site.Post("admin/ProductInventory.aspx", html, Fields("ddlProducts", blue, "txtQuantity", "4", "btnSave", "Save"))
         Dim url = NewSession("U10 count")
         Dim id = url.Split("="c).Last
@@ -113,7 +114,7 @@ Public Class ShopTests
         Dim rows = WebSite.Rows(html, "rgProductInventory")
         Assert.That(rows.All(Function(r) r.StartsWith(id & "|")), [Is].True, "only this session's rows")
         Dim redRow = rows.FindIndex(Function(r) r.StartsWith(id & "|Red tape|12|"))
-        Assert.That(redRow, [Is].GreaterThanOrEqualTo(0))
+        Assert.That(redRow, [Is].GreaterThanOrEqualTo(0), "one row with the stock of both inventory rows")
         Dim box = "rgProductInventory$ctl" & (redRow + 2).ToString("00") & "$txtFrozen"
         html = Site.Post(url, html, Fields(box, "9"), box)
         rows = WebSite.Rows(html, "rgProductInventory")

@@ -107,7 +107,8 @@ Public Class CycleCount
                 Core.DDA.Update("InventoryAdjustmentDetails", myValues, "DetailID=" & DetailID, True)
 
             Else
-                'insert
+                'insert, in this page's count session
+                myValues.Add("InventorySessionID", ISessionID)
                 BL.InventoryAdjustments.InsertInventoryAdjustmentDetails(myValues)
             End If
 

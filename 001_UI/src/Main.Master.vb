@@ -10,11 +10,12 @@ Partial Class Main
     Private Sub LoadCategories()
         Try
             Using dtr As IDataReader = BL.Categories.GetAllCategories
+                ' Each request lists the categories anew; view state brings back the last list on a postback.
                 With div_categories
-                    .InnerHtml &= "<ul>"
+                    .InnerHtml = "<ul>"
                 End With
                 With div_search_categories
-                    .InnerHtml &= "<select class='select'>"
+                    .InnerHtml = "<select class='select'>"
                     .InnerHtml &= "<option value=''>All Categories</option>"
                 End With
                 Do While dtr.Read
@@ -24,12 +25,12 @@ Partial Class Main
                         .InnerHtml &= "<span class='cat-thumb'>"
                         .InnerHtml &= "<img alt='' src='img/icon/3.png'>"
                         .InnerHtml &= "</span>"
-                        .InnerHtml += BRALEVO.Helpers.Core.ValueOrDefault(dtr("CategoryName"), "", True, True, True, True, False, True, True, Nothing, Nothing)
+                        .InnerHtml += Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr("CategoryName"), "", True, True, True, True, False, True, True, Nothing, Nothing))
                         .InnerHtml &= "</a>"
                         .InnerHtml &= "</li>"
                     End With
                     With div_search_categories
-                        .InnerHtml += "<option value=''>" + BRALEVO.Helpers.Core.ValueOrDefault(dtr("CategoryName"), "", True, True, True, True, False, True, True, Nothing, Nothing) + "</option>"
+                        .InnerHtml += "<option value='" & dtr("CategoryID").ToString & "'>" + Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr("CategoryName"), "", True, True, True, True, False, True, True, Nothing, Nothing)) + "</option>"
                     End With
                 Loop
                 With div_categories

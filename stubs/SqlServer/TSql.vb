@@ -25,7 +25,7 @@ Public Module TSql
         sql = ReplaceCalls(sql, "DATEDIFF", Function(a) "((strftime('%s', " & a(2) & ") / " & Seconds(a(0)) & ") - (strftime('%s', " & a(1) & ") / " & Seconds(a(0)) & "))")
         sql = ReplaceCalls(sql, "CONVERT", Function(a) "CAST(" & a(1) & " AS " & If(Regex.IsMatch(a(0), "CHAR|TEXT", Opts), "TEXT", a(0)) & ")")
         sql = Regex.Replace(sql, "^(\s*SELECT\s+(DISTINCT\s+)?)TOP\s*\(?\s*(\d+)\s*\)?(.*?)\s*;?\s*$", "$1$4 LIMIT $3", Opts)
-        sql = Regex.Replace(sql, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(.*?)\s+WHERE\s+(.*)$", AddressOf UpdateFrom, Opts)
+        sql = Regex.Replace(sql, "^\s*UPDATE\s+(\w+)\s+SET\s+((?:[^()]|\((?<d>)|\)(?<-d>))*?)(?(d)(?!))\s+FROM\s+(.*?)\s+WHERE\s+(.*)$", AddressOf UpdateFrom, Opts)
         sql = Regex.Replace(sql, "\b(INT|BIGINT)\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)(\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?", "INTEGER PRIMARY KEY AUTOINCREMENT", Opts)
         sql = Regex.Replace(sql, "\(\s*MAX\s*\)", "", Opts)
         If Regex.IsMatch(sql, "\bCREATE\s+TABLE\b", Opts) Then sql = NumberChecks(sql)
@@ -42,7 +42,8 @@ Public Module TSql
     End Function
 
     ''' <summary>
-    ''' UPDATE T SET T.c = S.x FROM T, S WHERE ...: SQLite names the target once and its columns bare.
+    ''' UPDATE T SET T.c = S.x FROM T, S WHERE ...: SQLite names the target once and its columns bare. The FROM is
+    ''' the first one outside parentheses, so a subquery may stand in SET.
     ''' </summary>
     Private Function UpdateFrom(m As Match) As String
         Dim target = m.Groups(1).Value

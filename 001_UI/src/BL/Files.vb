@@ -139,13 +139,13 @@ Public Module Files
     Public Function GetFiles(FileIds As String) As IDataReader
         Dim ids As New List(Of String)
         ' Parts that are not integers are dropped, so "3, x,7" gives IN (3,7). Nothing or an empty
-        ' input leaves the IN list empty.
+        ' input gives IN (NULL), which matches no row.
         For Each part As String In If(FileIds, "").Split(","c)
             Dim id As Integer
             ' Parsing to Integer and back means only digit strings reach the SQL text.
             If Integer.TryParse(part.Trim(), id) Then ids.Add(id.ToString())
         Next
-        Dim query As String = "SELECT * FROM FileUploads WHERE FileID IN (" & String.Join(",", ids) & ")"
+        Dim query As String = "SELECT * FROM FileUploads WHERE FileID IN (" & String.Join(",", ids.DefaultIfEmpty("NULL")) & ")"
         Return Core.DDA.SelectData(query, "", "")
     End Function
 

@@ -10,7 +10,7 @@ Public Module InventoryAdjustments
         Dim InventoryAdjustmentID As Integer = Core.DDA.Insert("InventoryAdjustmentSessions", dict, True, "", "")
         ' The snapshot runs right after the session row exists, so OriginalQuantity is the stock
         ' at session creation.
-        InventoryAdjustmentID = InsertProductsForInventoryAdjustment(InventoryAdjustmentID)
+        InsertProductsForInventoryAdjustment(InventoryAdjustmentID)
         Return InventoryAdjustmentID
     End Function
 
@@ -25,9 +25,9 @@ Public Module InventoryAdjustments
 
     Public Function InsertProductsForInventoryAdjustment(InventoryAdjustmentID As Integer) As Integer
         ' Because of the LEFT JOIN, a product with no Inventory row gets a detail with
-        ' OriginalQuantity NULL. A product with several Inventory rows gets one detail per row.
+        ' OriginalQuantity NULL. A product with several Inventory rows gets one detail with their sum.
         Dim query As String = "INSERT INTO InventoryAdjustmentDetails(InventorySessionID,ProductID,OriginalQuantity) " & _
-                              " SELECT " & InventoryAdjustmentID & ", Products.ProductID,Inventory.Quantity FROM Products LEFT JOIN Inventory ON Products.ProductID = Inventory.ProductID"
+                              " SELECT " & InventoryAdjustmentID & ", Products.ProductID,SUM(Inventory.Quantity) FROM Products LEFT JOIN Inventory ON Products.ProductID = Inventory.ProductID GROUP BY Products.ProductID"
 
         Return Core.DDA.ExecuteNonQuery(query)
     End Function
@@ -115,9 +115,9 @@ Public Module InventoryAdjustments
     Public Function UpdateInventoryAfterProcessing(InventorySessionID As Integer) As Integer
         ' Sets Quantity to the counted value rather than adding the difference. Original 10 and
         ' counted 7 gives 7, and running it twice gives the same result. Only posted, counted
-        ' details of this session apply. If a product has several Inventory rows, each one gets
-        ' the counted quantity.
-        Dim query As String = " UPDATE Inventory set Inventory.Quantity = InventoryAdjustmentDetails.CountedQuantity, " & _
+        ' details of this session apply. If a product has several Inventory rows, its newest one
+        ' gets the counted quantity and the others 0, so the product's stock is the count.
+        Dim query As String = " UPDATE Inventory set Inventory.Quantity = CASE WHEN Inventory.InventoryID = (SELECT MAX(Newest.InventoryID) FROM Inventory Newest WHERE Newest.ProductID = Inventory.ProductID) THEN InventoryAdjustmentDetails.CountedQuantity ELSE 0 END, " & _
                               " Inventory.LastUpdatedDate = InventoryAdjustmentDetails.PostedDate " & _
                               " FROM Inventory, InventoryAdjustmentDetails WHERE InventoryAdjustmentDetails.ProductID = Inventory.ProductID " & _
                               " AND InventoryAdjustmentDetails.IsPosted = 1 AND InventoryAdjustmentDetails.IsCounted = 1 AND InventoryAdjustmentDetails.InventorySessionID = " & InventorySessionID
