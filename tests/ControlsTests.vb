@@ -48,7 +48,9 @@ Public Class ControlsTests
 
     <Test>
     Public Sub HoverImageButtonSwapsItsImage()
-        Assert.That(Site.Get(Page), Does.Contain("onmouseover=""this.src=&#39;/controls/images/on.png&#39;;"" onmouseout=""this.src=&#39;/controls/images/off.png&#39;;"""))
+        Dim html = Site.Get(Page)
+        Assert.That(html, Does.Contain("onmouseover=""this.src=&#39;/controls/images/on.png&#39;;"" onmouseout=""this.src=&#39;/controls/images/off.png&#39;;"""))
+        Assert.That(Text.RegularExpressions.Regex.Match(html, "<input[^>]*""hibPlain""[^>]*>").Value, Does.Contain("off.png").And.Not.Contain("onmouseover"), "no hover image, no swap")
     End Sub
 
     <Test>

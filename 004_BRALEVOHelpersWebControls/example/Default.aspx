@@ -34,6 +34,7 @@
 
         <h2>HoverImageButton</h2>
         <bc:HoverImageButton ID="hib" runat="server" ImageUrl="~/images/off.png" HoverImageUrl="~/images/on.png" AlternateText="hover me" />
+        <bc:HoverImageButton ID="hibPlain" runat="server" ImageUrl="~/images/off.png" AlternateText="no hover image" />
 
         <h2>ClientCodeBlock</h2>
         <bc:ClientCodeBlock ID="ccb" runat="server" ForcePageClientScript="true" Key="greeting">

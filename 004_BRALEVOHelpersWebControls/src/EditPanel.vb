@@ -281,7 +281,7 @@ Public Class EditPanel
             Dim s As String = CType(obj, LiteralControl).Text.Replace(" ", "").Replace(vbCrLf, "").Trim().ToLower()
             If s.Contains("<readtemplate>") Then
                 ControlToAddTo = "ReadView"
-                CType(obj, LiteralControl).Text = CType(obj, LiteralControl).Text.ReplaceString("<readtemplate>", "", StringComparison.OrdinalIgnoreCase)
+                CType(obj, LiteralControl).Text = System.Text.RegularExpressions.Regex.Replace(CType(obj, LiteralControl).Text, "<\s*readtemplate\s*>", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 ' If the literal held nothing but the tag, it is dropped.
                 If CType(obj, LiteralControl).Text.Trim = "" Then Exit Sub
             End If
@@ -289,7 +289,7 @@ Public Class EditPanel
             ' view wins.
             If s.Contains("<edittemplate>") Then
                 ControlToAddTo = "EditView"
-                CType(obj, LiteralControl).Text = CType(obj, LiteralControl).Text.ReplaceString("<edittemplate>", "", StringComparison.OrdinalIgnoreCase)
+                CType(obj, LiteralControl).Text = System.Text.RegularExpressions.Regex.Replace(CType(obj, LiteralControl).Text, "<\s*edittemplate\s*>", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 If CType(obj, LiteralControl).Text.Trim = "" Then Exit Sub
             End If
         End If
@@ -328,15 +328,16 @@ Public Class EditPanel
 
 
     Private Sub Page_PreRender(sender As Object, e As EventArgs) Handles Me.PreRender
-        ' Removing the class and then appending it leaves exactly one "EditPanel" at the end.
+        ' Removing the class and then appending it leaves exactly one "EditPanel" at the end;
+        ' only the whole class name is removed, so a class such as "MyEditPanel" stays.
         ' The client script finds the views by the "ReadView" and "EditView" classes.
-        CssClass = CssClass.Replace("EditPanel", "").Trim
+        CssClass = System.Text.RegularExpressions.Regex.Replace(CssClass, "(?<!\S)EditPanel(?!\S)", "").Trim
         CssClass = (CssClass & " EditPanel").Trim
 
-        ReadViewContainer.CssClass = ReadViewContainer.CssClass.Replace("ReadView", "").Trim
+        ReadViewContainer.CssClass = System.Text.RegularExpressions.Regex.Replace(ReadViewContainer.CssClass, "(?<!\S)ReadView(?!\S)", "").Trim
         ReadViewContainer.CssClass = (ReadViewContainer.CssClass & " ReadView").Trim
 
-        EditViewContainer.CssClass = EditViewContainer.CssClass.Replace("EditView", "").Trim
+        EditViewContainer.CssClass = System.Text.RegularExpressions.Regex.Replace(EditViewContainer.CssClass, "(?<!\S)EditView(?!\S)", "").Trim
         EditViewContainer.CssClass = (EditViewContainer.CssClass & " EditView").Trim
 
         ' These styles set the initial visibility on the server; the client script toggles it

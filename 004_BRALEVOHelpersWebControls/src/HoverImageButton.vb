@@ -28,9 +28,12 @@ Public Class HoverImageButton
 
     Protected Overrides Sub Render(writer As HtmlTextWriter)
         ' The attributes are set at render time, so they use the final URLs after any later
-        ' property changes. ResolveUrl turns "~/" paths into paths the browser can use.
-        MyBase.Attributes("onmouseover") = "this.src='" & Page.ResolveUrl(Me.HoverImageUrl) & "';"
-        MyBase.Attributes("onmouseout") = "this.src='" & Page.ResolveUrl(Me.ImageUrl) & "';"
+        ' property changes. ResolveUrl turns "~/" paths into paths the browser can use. Without a
+        ' hover image the button keeps its own image.
+        If Me.HoverImageUrl <> "" Then
+            MyBase.Attributes("onmouseover") = "this.src='" & Page.ResolveUrl(Me.HoverImageUrl) & "';"
+            MyBase.Attributes("onmouseout") = "this.src='" & Page.ResolveUrl(Me.ImageUrl) & "';"
+        End If
         MyBase.Render(writer)
     End Sub
 

@@ -101,7 +101,14 @@ Namespace Global.BRALEVO.Helpers.Web.ControlAdapters
                                                                      Nothing)
                         End If
                     Else
-                        System.Web.HttpContext.Current.Cache(CacheKey) = stringWriter.ToString()
+                        ' Replaced with the same expiration that Add gives.
+                        System.Web.HttpContext.Current.Cache.Insert(CacheKey, _
+                                                                    stringWriter.ToString(), _
+                                                                    Nothing, _
+                                                                    If(timeOut = -999, DateTime.MaxValue, Now().AddDays(timeOut)), _
+                                                                    If(timeOut = -999, New TimeSpan(2, 0, 0, 0), System.Web.Caching.Cache.NoSlidingExpiration), _
+                                                                    System.Web.Caching.CacheItemPriority.Low, _
+                                                                    Nothing)
                     End If
 
                 End Using
