@@ -100,6 +100,34 @@ Public Class NotifierTests
     End Sub
 
     <Test>
+    Public Sub MonitorPollsAgainAfterAFailedPoll()
+        DDA.ExecuteNonQuery("ALTER TABLE NotificationMessages RENAME TO Parked")
+        Using monitor As New PendingNotificationsMonitor(DDA, "tests")
+            monitor.PollingInterval = 100
+            monitor.Start()
+            Threading.Thread.Sleep(400)
+            DDA.ExecuteNonQuery("ALTER TABLE Parked RENAME TO NotificationMessages")
+            Queue("cat@example.com")
+            Assert.That(New Constraints.ActualValueDelegate(Of Object)(Function() DDA.ExecuteScalar("SELECT COUNT(*) FROM NotificationMessages WHERE IsNotified = 1")), [Is].EqualTo(1).After(15000, 100), "delivered once the table is back")
+        End Using
+    End Sub
+
+    <Test>
+    Public Sub AMessageLockedElsewhereIsTakenOnceReleasedAndAFailedUpdateReleasesItsLock()
+        Dim id = Queue("cat@example.com")
+        Dim other As New NotificationManager(DDA), manager As New NotificationManager(DDA)
+        Dim available As New NotificationMonitorEventArgs With {.MessageIDs = New List(Of Guid) From {id}}
+        other.LockNotification(id)
+        manager.HandleNotificationAvailableForProcessing(Nothing, available)
+        Threading.Thread.Sleep(500)
+        other.ReleaseNotification(id)
+        DDA.ExecuteNonQuery("CREATE TRIGGER NoResult BEFORE UPDATE OF IsNotified ON NotificationMessages BEGIN SELECT RAISE(ABORT, 'no result'); END")
+        manager.HandleNotificationAvailableForProcessing(Nothing, available)
+        Assert.That(New Constraints.ActualValueDelegate(Of Integer)(Function() IO.Directory.GetFiles(MailFolder).Length), [Is].EqualTo(1).After(15000, 100), "sent once the lock is gone")
+        Assert.That(New Constraints.ActualValueDelegate(Of Object)(Function() Field(id, "ProcessorLockTime")), [Is].EqualTo(DBNull.Value).After(5000, 100), "released though its result could not be written")
+    End Sub
+
+    <Test>
     Public Sub AFailedSendIsRecordedUntilTheRetriesRunOut()
         Dim id = Queue("")
         Dim manager As New NotificationManager(DDA)

@@ -63,6 +63,10 @@ Public Class EmailNotifier
         _messageid = MessageID
         _manager = manager
         Me.Settings = settings
+        ' Checked before the ID is registered, so a refused notifier leaves no entry behind.
+        If manager Is Nothing Then
+            Throw New Exception("Notifier manager cannot be empty.")
+        End If
         ' The check and the add run under one lock, so two threads creating notifiers for the same
         ' message cannot both succeed; the second one throws.
         SyncLock _allnotifiers
@@ -71,9 +75,6 @@ Public Class EmailNotifier
             End If
             _allnotifiers.Add(MessageID, Me)
         End SyncLock
-        If manager Is Nothing Then
-            Throw New Exception("Notifier manager cannot be empty.")
-        End If
     End Sub
 
     Public Property NotificationMessageData As DataRow Implements INotifier.NotificationMessageData
@@ -139,7 +140,9 @@ Public Class EmailNotifier
             If disposing Then
                 ' This frees the message ID so a new notifier can be created for it. Until Dispose
                 ' runs, the constructor rejects that ID.
-                _allnotifiers.Remove(Me.MessageID)
+                SyncLock _allnotifiers
+                    _allnotifiers.Remove(Me.MessageID)
+                End SyncLock
             End If
         End If
         Me.disposedValue = True

@@ -57,18 +57,19 @@ Public NotInheritable Class NotificationManager
         If ActiveMessageIDsBeingProcessed.Count > 1000 Then
             Exit Sub
         End If
-        ' check we are not processing these already & exclude them if we are
-        Dim msgnotprocessing As List(Of Guid)
-        ' Except also removes duplicates, so an ID listed twice in e.MessageIDs is queued at most
-        ' once.
-        msgnotprocessing = MessageIDs.Except(ActiveMessageIDsBeingProcessed).ToList
-        If msgnotprocessing.Count > 0 Then
-            Dim msgnotpendingprocessing As List(Of Guid) = msgnotprocessing.Except(PendingMessageIDsToProcess).ToList ' we can add some throtteling here
-            If msgnotpendingprocessing.Count > 0 Then
-                ' Marking an ID as pending inside these locks stops a second thread from queuing
-                ' the same ID for processing while this batch is added.
-                SyncLock ActiveMessageIDsBeingProcessed ' only ever allow 1 thread to pass here at a time to ensure each notification is assigned to 1 recepient - otherwise we get race conditions when same notification is pulled for processing twice if multiple hosts are adding notifications to the queue
-                    SyncLock PendingMessageIDsToProcess ' only ever allow 1 thread to pass here at a time to ensure each notification is assigned to 1 recepient - otherwise we get race conditions when same notification is pulled for processing twice if multiple hosts are adding notifications to the queue
+        ' Reading the lists and marking IDs as pending happen inside these locks, so a second
+        ' thread can't queue the same ID while this batch is added. They are taken in the same
+        ' order as in ProcessNotification, pending first.
+        SyncLock PendingMessageIDsToProcess ' only ever allow 1 thread to pass here at a time to ensure each notification is assigned to 1 recepient - otherwise we get race conditions when same notification is pulled for processing twice if multiple hosts are adding notifications to the queue
+            SyncLock ActiveMessageIDsBeingProcessed ' only ever allow 1 thread to pass here at a time to ensure each notification is assigned to 1 recepient - otherwise we get race conditions when same notification is pulled for processing twice if multiple hosts are adding notifications to the queue
+                ' check we are not processing these already & exclude them if we are
+                Dim msgnotprocessing As List(Of Guid)
+                ' Except also removes duplicates, so an ID listed twice in e.MessageIDs is queued at most
+                ' once.
+                msgnotprocessing = MessageIDs.Except(ActiveMessageIDsBeingProcessed).ToList
+                If msgnotprocessing.Count > 0 Then
+                    Dim msgnotpendingprocessing As List(Of Guid) = msgnotprocessing.Except(PendingMessageIDsToProcess).ToList ' we can add some throtteling here
+                    If msgnotpendingprocessing.Count > 0 Then
                         For Each msgID As Guid In msgnotpendingprocessing
                             ' The copy gives each queued lambda its own ID instead of a shared
                             ' loop variable.
@@ -78,10 +79,10 @@ Public NotInheritable Class NotificationManager
                             ' message is processed.
                             Threading.ThreadPool.QueueUserWorkItem(Sub() ProcessNotification(msgID2))
                         Next
-                    End SyncLock
-                End SyncLock
-            End If
-        End If
+                    End If
+                End If
+            End SyncLock
+        End SyncLock
         ' release all locks that has timed out
         ReleaseTimedOutLocks()
     End Sub
@@ -95,7 +96,7 @@ Public NotInheritable Class NotificationManager
     End Function
 
     Private Sub ProcessNotification(MessageID As Guid)
-        ' The database lock decides ownership, and when it fails this call does nothing more.
+        ' The database lock decides ownership; when it fails, this call only drops the ID from the pending list.
         If LockNotification(MessageID) Then
             SyncLock PendingMessageIDsToProcess
                 SyncLock ActiveMessageIDsBeingProcessed
@@ -108,50 +109,63 @@ Public NotInheritable Class NotificationManager
                 PendingMessageIDsToProcess.Remove(MessageID)
             End SyncLock
 
-            Dim result As NotificationResult
-            Dim data As DataRow = GetNotification(DDA, MessageID)
-            If data IsNot Nothing Then
-                Dim method As NotificationMethod
-                ' Enum.TryParse also accepts numeric text, so "0" parses as Email. An undefined
-                ' number such as "9" still parses and is reported as not supported.
-                If NotificationMethod.TryParse(data("NotificationMethodID").ToString, True, method) Then
-                    Try
-                        Select Case method
-                            Case NotificationMethod.Email
-                                Dim Notifier As New EmailNotifier(MessageID, Me, EmailNotifierSettings)
-                                Notifier.NotificationMessageData = data
-                                result = Notifier.Notify()
-                                Notifier.Dispose()
-                            Case Else
-                                result = New NotificationResult
-                                result.MessageID = MessageID
-                                result.IsError = True
-                                result.ErrorDetails = "Notification method not supported."
-                                result.NotificationMessageData = data
-                        End Select
-                    Catch ex As Exception
+            Try
+                Dim result As NotificationResult
+                Dim data As DataRow = GetNotification(DDA, MessageID)
+                If data IsNot Nothing Then
+                    Dim method As NotificationMethod
+                    ' Enum.TryParse also accepts numeric text, so "0" parses as Email. An undefined
+                    ' number such as "9" still parses and is reported as not supported.
+                    If NotificationMethod.TryParse(data("NotificationMethodID").ToString, True, method) Then
+                        Try
+                            Select Case method
+                                Case NotificationMethod.Email
+                                    Using Notifier As New EmailNotifier(MessageID, Me, EmailNotifierSettings)
+                                        Notifier.NotificationMessageData = data
+                                        result = Notifier.Notify()
+                                    End Using
+                                Case Else
+                                    result = New NotificationResult
+                                    result.MessageID = MessageID
+                                    result.IsError = True
+                                    result.ErrorDetails = "Notification method not supported."
+                                    result.NotificationMessageData = data
+                            End Select
+                        Catch ex As Exception
+                            result = New NotificationResult
+                            result.MessageID = MessageID
+                            result.IsError = True
+                            result.ErrorDetails = "Error occured while processing. Details: " & ex.Message
+                            result.NotificationMessageData = data
+                        End Try
+                    Else
                         result = New NotificationResult
                         result.MessageID = MessageID
                         result.IsError = True
-                        result.ErrorDetails = "Error occured while processing. Details: " & ex.Message
+                        result.ErrorDetails = "Unknown Notification Method."
                         result.NotificationMessageData = data
-                    End Try
-                Else
-                    result = New NotificationResult
-                    result.MessageID = MessageID
-                    result.IsError = True
-                    result.ErrorDetails = "Unknown Notification Method."
-                    result.NotificationMessageData = data
+                    End If
+                    ' The outcome is written while the row is still locked, and only then is the lock
+                    ' cleared.
+                    NotificationCompleted(MessageID, result)
+                    ReleaseNotification(MessageID)
+                Else ' no noti
+                    ' A missing row still has its lock cleared, but no result is recorded.
+                    ReleaseNotification(MessageID)
                 End If
-                ' The outcome is written while the row is still locked, and only then is the lock
-                ' cleared.
-                NotificationCompleted(MessageID, result)
-                ReleaseNotification(MessageID)
-            Else ' no noti
-                ' A missing row still has its lock cleared, but no result is recorded.
-                ReleaseNotification(MessageID)
-            End If
+            Catch ex As Exception
+                ' A database error on this pool thread: the message is released where the database
+                ' lets it, to be taken again by a later poll.
+                Try
+                    ReleaseNotification(MessageID)
+                Catch
+                End Try
+            End Try
         Else ' no lock
+            ' Another processor holds it: it is no longer pending here, so a later poll can queue it again.
+            SyncLock PendingMessageIDsToProcess
+                PendingMessageIDsToProcess.Remove(MessageID)
+            End SyncLock
         End If
     End Sub
 

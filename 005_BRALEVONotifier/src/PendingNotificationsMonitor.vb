@@ -89,6 +89,8 @@ Partial Public Class PendingNotificationsMonitor
             If polling_thread IsNot Nothing AndAlso polling_thread.IsAlive Then
                 Me._keepPolling = False
                 polling_thread.Abort()
+                ' Waits for the old thread to end, so its PollingStopped sees _keepPolling False.
+                polling_thread.Join()
             End If
             polling_thread = New Threading.Thread(AddressOf Poll)
             polling_thread.IsBackground = True
@@ -107,33 +109,37 @@ Partial Public Class PendingNotificationsMonitor
         Try
             Do While _keepPolling
                 _isRunning = True
-                ' Picks at most 100 due, ready, uncompleted messages, oldest first, that are
-                ' unlocked or whose lock is stale. DATEDIFF counts hour boundaries, so with a
-                ' timeout of 1 a lock taken at 10:59 qualifies from 12:00.
-                Dim pendingNextNotificationQuery As String = "SELECT TOP 100 NotificationMessageID FROM NotificationMessages n WHERE (n.ProcessorLockTime IS NULL OR DATEDIFF(hour,ProcessorLockTime, GETDATE()) > " & BRALEVO.Helpers.ValueOrDefault(NotificationManager.ProcessorTimeoutInHours, 1).ToString & ") AND ISNULL(n.IsCompleted,0) = 0 AND ISNULL(n.NotifyAfter, GETDATE()) <= GETDATE() AND ISNULL(n.IsReady,0) = 1 ORDER BY CreatedDate ASC "
-                ' This uses the same filter without TOP, so the list query runs only when
-                ' something is pending.
-                Dim pendingNextNotificationQueryCount As String = "SELECT COUNT(NotificationMessageID) FROM NotificationMessages n WHERE (n.ProcessorLockTime IS NULL OR DATEDIFF(hour,ProcessorLockTime, GETDATE()) > " & BRALEVO.Helpers.ValueOrDefault(NotificationManager.ProcessorTimeoutInHours, 1).ToString & ") AND ISNULL(n.IsCompleted,0) = 0 AND ISNULL(n.NotifyAfter, GETDATE()) <= GETDATE() AND ISNULL(n.IsReady,0) = 1 "
-                Dim nextCount As Integer = CInt(BRALEVO.Helpers.ValueOrDefault(DDA.ExecuteScalar(pendingNextNotificationQueryCount), 0))
-                If nextCount > 0 Then
-                    ' First-column values are parsed as GUIDs. The event passes the IDs on without
-                    ' locking the rows.
-                    Dim nextNotification As List(Of Guid) = CType(ToListOfFirstColumn(DDA.SelectData(pendingNextNotificationQuery)), List(Of Object)).ConvertAll(Function(inp) Guid.Parse(inp.ToString))
-                    RaiseEvent NotificationAvailableForProcessing(Me, New NotificationMonitorEventArgs() With {.MessageIDs = nextNotification, .Monitor = Me})
-                End If
-                lastQueryTime = Now
-                pollErrorCount = 0
+                Try
+                    ' Picks at most 100 due, ready, uncompleted messages, oldest first, that are
+                    ' unlocked or whose lock is stale. DATEDIFF counts hour boundaries, so with a
+                    ' timeout of 1 a lock taken at 10:59 qualifies from 12:00.
+                    Dim pendingNextNotificationQuery As String = "SELECT TOP 100 NotificationMessageID FROM NotificationMessages n WHERE (n.ProcessorLockTime IS NULL OR DATEDIFF(hour,ProcessorLockTime, GETDATE()) > " & BRALEVO.Helpers.ValueOrDefault(NotificationManager.ProcessorTimeoutInHours, 1).ToString & ") AND ISNULL(n.IsCompleted,0) = 0 AND ISNULL(n.NotifyAfter, GETDATE()) <= GETDATE() AND ISNULL(n.IsReady,0) = 1 ORDER BY CreatedDate ASC "
+                    ' This uses the same filter without TOP, so the list query runs only when
+                    ' something is pending.
+                    Dim pendingNextNotificationQueryCount As String = "SELECT COUNT(NotificationMessageID) FROM NotificationMessages n WHERE (n.ProcessorLockTime IS NULL OR DATEDIFF(hour,ProcessorLockTime, GETDATE()) > " & BRALEVO.Helpers.ValueOrDefault(NotificationManager.ProcessorTimeoutInHours, 1).ToString & ") AND ISNULL(n.IsCompleted,0) = 0 AND ISNULL(n.NotifyAfter, GETDATE()) <= GETDATE() AND ISNULL(n.IsReady,0) = 1 "
+                    Dim nextCount As Integer = CInt(BRALEVO.Helpers.ValueOrDefault(DDA.ExecuteScalar(pendingNextNotificationQueryCount), 0))
+                    If nextCount > 0 Then
+                        ' First-column values are parsed as GUIDs. The event passes the IDs on without
+                        ' locking the rows.
+                        Dim nextNotification As List(Of Guid) = CType(ToListOfFirstColumn(DDA.SelectData(pendingNextNotificationQuery)), List(Of Object)).ConvertAll(Function(inp) Guid.Parse(inp.ToString))
+                        RaiseEvent NotificationAvailableForProcessing(Me, New NotificationMonitorEventArgs() With {.MessageIDs = nextNotification, .Monitor = Me})
+                    End If
+                    lastQueryTime = Now
+                    pollErrorCount = 0
+                Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
+                    ' A failed poll is tried again after the interval; 100 failures in a row stop the loop.
+                    pollErrorCount += 1
+                    If pollErrorCount > 100 Then
+                        _keepPolling = False
+                    End If
+                End Try
                 ' PollingInterval is in milliseconds; the default of 5000 waits five seconds
                 ' between queries.
                 Threading.Thread.Sleep(PollingInterval)
             Loop
+            _isRunning = False
         Catch aborted As Threading.ThreadAbortException
             PollingStopped()
-        Catch ex As Exception
-            pollErrorCount += 1
-            If pollErrorCount > 100 Then
-                _keepPolling = False
-            End If
         End Try
     End Sub
 

@@ -68,6 +68,8 @@ Public Class ServerCOMM
             If polling_thread IsNot Nothing AndAlso polling_thread.IsAlive Then
                 _keepPolling = False
                 polling_thread.Abort()
+                ' Waits for the old thread to end, so its PollingStopped sees _keepPolling False.
+                polling_thread.Join()
             End If
             polling_thread = New Thread(AddressOf Poll)
             ' A background thread does not keep the process alive at exit.
