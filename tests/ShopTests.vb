@@ -39,7 +39,12 @@ Public Class ShopTests
     Public Sub U01_HomeShowsCategoriesAndProductTiles()
         Dim html = Site.Get("admin/Categories.aspx")
         Site.Post("admin/Categories.aspx", html, Fields("txtCategoryName", "Tags & Labels", "btnSave", "Save"))
+        ' No page adds products: this one goes straight into the site's database.
+        Dim shop As New BRALEVO.Helpers.Data.DirectDataAccess(BRALEVO.Helpers.ConnectionStringConverter.ToDDAConnectionStringSettings(
+            New Configuration.ConnectionStringSettings("Shop", "Data Source=/tmp/proofs-test-8181/web/App_Data/Shop.db", "SqlServerStandIn")))
+        shop.Insert("Products", New Dictionary(Of String, Object) From {{"ProductName", "Nuts & Bolts"}, {"Price", 2}})
         html = Site.Get("Home.aspx")
+        Assert.That(html, Does.Contain("<a href='#'>Nuts &amp; Bolts</a>"))
         Assert.That(html, Does.Match("<option value='\d+'>Tags &amp; Labels</option><option value='1'>Tapes</option>"))
         Assert.That(html, Does.Contain("</span>Tags &amp; Labels</a></li>"))
         Assert.That(html, Does.Contain("src='img/products/tape-red.jpg'"))
