@@ -461,14 +461,8 @@ Public Module Core
     End Function
 
     Public Function GetStreamAsByteArray(ByVal stream As System.IO.Stream) As Byte()
-        Dim streamLength As Integer = Convert.ToInt32(stream.Length)
-
-        Dim result(streamLength - 1) As Byte
-
-        stream.Read(result, 0, streamLength)
-        stream.Close()
-
-        Return result
+        ' The same as StreamToBytes, which reads until the whole stream is in.
+        Return StreamToBytes(stream)
     End Function
 
     Public Function PathExists(path As String, timeout As Integer) As Boolean

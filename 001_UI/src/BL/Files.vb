@@ -48,12 +48,8 @@ Public Module Files
 
     Public Function SaveFile(file As Telerik.Web.UI.UploadedFile, section As String) As Integer
         section = MakeSectionUniform(section)
-        ' A VB array bound is the last index, so ContentLength - 1 gives exactly ContentLength
-        ' bytes. A 1024-byte upload gets indexes 0 to 1023, and a zero-length upload gets an empty
-        ' array.
-        Dim arrayBytes(CInt(file.ContentLength - 1)) As Byte
-        file.InputStream.Read(arrayBytes, 0, CInt(file.ContentLength))
-        file.InputStream.Close()
+        ' An upload stream may give fewer bytes a read; StreamToBytes reads them all and closes it.
+        Dim arrayBytes() As Byte = BRALEVO.Helpers.Core.StreamToBytes(file.InputStream)
 
         Dim FileID As Integer = SaveFile(file.FileName, file.ContentType, arrayBytes, "", section)
         Return FileID
