@@ -271,6 +271,8 @@ Public Class HelpersTests
         Assert.That(sql.PerformBackup_GetSQL("/b/o'neil.bak", "O'Neil shop"), Does.Contain("N'O''Neil shop'").And.Contain("N'/b/o''neil.bak'"))
         Dim restore = sql.PerformRestore_GetSQL("/b/shop.bak", "Shop2", "/data/")
         Assert.That(restore, Does.Contain("SET @database = N'Shop2'").And.Contain("SET @target = N'/data/Shop2'").And.Contain("RESTORE DATABASE @database").And.Contain("TDEThumbprint").And.Not.Contain("<"))
+        Dim broken = sql.PerformRestore_GetSQL("/b/shop.bak", "Shop2" & vbLf & "DROP DATABASE Shop", "/data/")
+        Assert.That(broken.Split(CChar(vbLf)).Count(Function(l) l.StartsWith("DROP DATABASE Shop")), [Is].EqualTo(2), "a line break ends no comment")
         Assert.That(sql.PerformRestore_GetSQL("/b/o'neil.bak", "O'Neil", "/data"), Does.Contain("N'O''Neil'").And.Contain("N'/data/O''Neil'").And.Contain("N'/b/o''neil.bak'"))
         Assert.That(New SaaS.SqlServer(SaaS.SqlServer.SqlServerVersions.Version2005).PerformRestore_GetSQL("/b/x.bak", "X", "/d"), Does.Not.Contain("TDEThumbprint"))
         Assert.That(sql.CreateLogin_GetSQL("shop]user", "p'w"), Does.Contain("CREATE LOGIN [shop]]user] WITH PASSWORD = 'p''w'"))

@@ -1,4 +1,4 @@
--- Restores a backup file as a database whose files go next to <PATH_TO_RESTORE_WITHOUT_FILEEXTENSION>
+-- Restores a backup file as a database whose files go at the restore path
 -- (.mdf and _log.ldf); SaaS.SqlServer.PerformRestore_GetSQL fills in the placeholders as string literals
 -- (quotes doubled), and RESTORE takes them as variables. The columns of
 -- RESTORE FILELISTONLY are those of SQL Server 2005.
