@@ -1,7 +1,7 @@
 Imports NUnit.Framework
 
 ''' <summary>
-''' The shop's jobs (U1-U11) through its pages, on the started host with a fresh database.
+''' The shop's jobs through its pages, on the started host with a fresh database.
 ''' </summary>
 <TestFixture, NonParallelizable>
 Public Class ShopTests
@@ -29,14 +29,14 @@ Public Class ShopTests
      TestCase("admin/Colors.aspx"), TestCase("admin/CoreDiameters.aspx"), TestCase("admin/LabelSize.aspx"), TestCase("admin/Price.aspx"),
      TestCase("admin/ProductInventory.aspx"), TestCase("admin/AdjustmentSessions.aspx"), TestCase("admin/CycleCount.aspx?sessionid=1"),
      TestCase("admin/Clients.aspx"), TestCase("admin/dashboard.aspx"), TestCase(""), TestCase("controls/")>
-    Public Sub U11_PageOpens(page As String)
+    Public Sub PageOpens(page As String)
         Dim html = Site.Get(page)
         Assert.That(html, Does.Contain("</html>"))
         If page.StartsWith("admin/") Then Assert.That(html, Does.Contain("href=""ProductInventory.aspx"">Inventory</a>"))
     End Sub
 
     <Test>
-    Public Sub U01_HomeShowsCategoriesAndProductTiles()
+    Public Sub HomeShowsCategoriesAndProductTiles()
         Dim html = Site.Get("admin/Categories.aspx")
         Site.Post("admin/Categories.aspx", html, Fields("txtCategoryName", "Tags & Labels", "btnSave", "Save"))
         ' No page adds products: this one goes straight into the site's database.
@@ -54,7 +54,7 @@ Public Class ShopTests
     <TestCase("admin/brands.aspx", "txtBrand", "rgBrands"), TestCase("admin/Categories.aspx", "txtCategoryName", "rgCategories"),
      TestCase("admin/Colors.aspx", "txtColor", "rgColors"), TestCase("admin/CoreDiameters.aspx", "txtCoreDiameter", "rgCoreDiameter"),
      TestCase("admin/LabelSize.aspx", "txtLabelSizes", "rgLabelSizes"), TestCase("admin/Price.aspx", "txtPriceRange", "rgPriceRanges")>
-    Public Sub U02_U07_SaveInsertsAndTheGridListsIt(page As String, textBox As String, grid As String)
+    Public Sub SaveInsertsAndTheGridListsIt(page As String, textBox As String, grid As String)
         Dim html = Site.Get(page)
         html = Site.Post(page, html, Fields(textBox, "first " & grid, "btnSave", "Save"))
         html = Site.Post(page, html, Fields(textBox, "second " & grid, "btnSave", "Save"))
@@ -64,7 +64,7 @@ Public Class ShopTests
     End Sub
 
     <Test>
-    Public Sub U02_FailedSaveAlertsAndKeepsTheText()
+    Public Sub FailedSaveAlertsAndKeepsTheText()
         Dim html = Site.Get("admin/brands.aspx")
         Dim tooLong = New String("x"c, 101)
         html = Site.Post("admin/brands.aspx", html, Fields("txtBrand", tooLong, "btnSave", "Save"))
@@ -73,16 +73,17 @@ Public Class ShopTests
     End Sub
 
     <Test>
-    Public Sub U08_InventorySaveAddsStockAndRefusesANonNumber()
+    Public Sub InventorySaveAddsStockAndRefusesANonNumber()
         Dim page = "admin/ProductInventory.aspx"
         Dim html = Site.Get(page)
         Dim blue = Text.RegularExpressions.Regex.Match(html, "<option value=""(\d+)"">Blue tape").Groups(1).Value
+        Dim stock = CInt(WebSite.Rows(html, "rgProductInventory").First(Function(r) r.StartsWith("Blue tape|")).Split("|"c).Last)
         html = Site.Post(page, html, Fields("ddlProducts", blue, "txtQuantity", "7", "btnSave", "Save"))
         html = Site.Post(page, html, Fields("ddlProducts", blue, "txtQuantity", "3", "btnSave", "Save"))
-        Assert.That(WebSite.Rows(html, "rgProductInventory"), Does.Contain("Blue tape|House brand|Tapes|10"))
+        Assert.That(WebSite.Rows(html, "rgProductInventory"), Does.Contain("Blue tape|House brand|Tapes|" & stock + 10))
         html = Site.Post(page, html, Fields("ddlProducts", blue, "txtQuantity", "many", "btnSave", "Save"))
         Assert.That(html, Does.Contain("alert('"))
-        Assert.That(WebSite.Rows(Site.Get(page), "rgProductInventory"), Does.Contain("Blue tape|House brand|Tapes|10"))
+        Assert.That(WebSite.Rows(Site.Get(page), "rgProductInventory"), Does.Contain("Blue tape|House brand|Tapes|" & stock + 10))
     End Sub
 
     ''' <summary>Creates a count session through its page and returns the CycleCount address its ShowDetails opens.</summary>
@@ -96,8 +97,8 @@ Public Class ShopTests
     End Function
 
     <Test>
-    Public Sub U09_SessionSnapshotsProductsAndShowDetailsOpensItsCount()
-        Dim url = NewSession("U09 count")
+    Public Sub SessionSnapshotsProductsAndShowDetailsOpensItsCount()
+        Dim url = NewSession("first count")
         Assert.That(url, Does.Match("^admin/CycleCount\.aspx\?sessionid=\d+$"))
         Dim id = url.Split("="c).Last
         Dim rows = WebSite.Rows(Site.Get(url), "rgProductInventory").Where(Function(r) r.StartsWith(id & "|")).ToList
@@ -106,14 +107,14 @@ Public Class ShopTests
     End Sub
 
     <Test>
-    Public Sub U10_CountingARowSavesItAndPostAllSetsInventory()
+    Public Sub CountingARowSavesItAndPostAllSetsInventory()
         Dim html = Site.Get("admin/ProductInventory.aspx")
         Dim red = Text.RegularExpressions.Regex.Match(html, "<option value=""(\d+)"">Red tape").Groups(1).Value
         Dim blue = Text.RegularExpressions.Regex.Match(html, "<option value=""(\d+)"">Blue tape").Groups(1).Value
         html = Site.Post("admin/ProductInventory.aspx", html, Fields("ddlProducts", red, "txtQuantity", "5", "btnSave", "Save"))
         html = Site.Post("admin/ProductInventory.aspx", html, Fields("ddlProducts", red, "txtQuantity", "7", "btnSave", "Save"))
         Site.Post("admin/ProductInventory.aspx", html, Fields("ddlProducts", blue, "txtQuantity", "4", "btnSave", "Save"))
-        Dim url = NewSession("U10 count")
+        Dim url = NewSession("second count")
         Dim id = url.Split("="c).Last
         html = Site.Get(url)
         Dim rows = WebSite.Rows(html, "rgProductInventory")
@@ -128,7 +129,7 @@ Public Class ShopTests
         html = Site.Post(url, html, Fields("txtKeywords", "red", "btnSearch", "Search"))
         Assert.That(WebSite.Rows(html, "rgProductInventory").All(Function(r) r.Contains("|Red tape|")), [Is].True)
 
-        Dim other = NewSession("U10 other")
+        Dim other = NewSession("third count")
         html = Site.Get(other)
         Assert.That(WebSite.Rows(html, "rgProductInventory").All(Function(r) r.StartsWith(other.Split("="c).Last & "|")), [Is].True, "a second session lists its own rows")
         Assert.That(WebSite.Rows(Site.Post(other, html, Fields("chkProcessed", "on", "btnSearch", "Search")), "rgProductInventory"), [Is].Empty, "Processed: none posted")

@@ -34,7 +34,7 @@ Public Class CycleCount
         Dim Criteria As String = "InventoryAdjustmentDetails.InventorySessionID = " & ISessionID
 
         'Check for Keywords
-        If txtKeywords.Text.ToString.Length > 0 Then
+        If txtKeywords.Text.Length > 0 Then
             Keywords = txtKeywords.Text
         End If
 
@@ -66,18 +66,13 @@ Public Class CycleCount
 
             'get the row of the object that caused the event
             Dim rowItem As GridItem = CType(txtFrozen.NamingContainer, GridItem)
-            ' Keys are read by the row's ItemIndex, so InventorySessionID, ProductID and DetailID
-            ' must be listed as grid data keys.
-            Dim HeaderID As Integer = ValueOrDefault(rgProductInventory.MasterTableView.DataKeyValues(rowItem.ItemIndex)("InventorySessionID"), 0)
+            ' Keys are read by the row's ItemIndex, so ProductID and DetailID must be listed as grid
+            ' data keys.
             Dim ProductID As Integer = ValueOrDefault(rgProductInventory.MasterTableView.DataKeyValues(rowItem.ItemIndex)("ProductID"), 0)
             Dim DetailID As Integer = ValueOrDefault(rgProductInventory.MasterTableView.DataKeyValues(rowItem.ItemIndex)("DetailID"), 0)
             ' The original quantity is the stock shown in the row's lbStock label when the row was
             ' bound.
             Dim OrigQty As Double = ValueOrDefault(CType(rowItem.FindControl("lbStock"), Label).Text, 0)
-            Dim Difference As Double? = Nothing
-            If txtFrozen.Value IsNot Nothing Then
-                Difference = OrigQty - txtFrozen.Value
-            End If
 
             SaveAdjustmentEntry(DetailID, ProductID, CType(txtFrozen.Value, Double), OrigQty)
             ' Rebind so the row picks up the saved detail, including a DetailID for a new entry.
@@ -104,7 +99,7 @@ Public Class CycleCount
             ' product.
             If DetailID > 0 Then
                 'update
-                Core.DDA.Update("InventoryAdjustmentDetails", myValues, "DetailID=" & DetailID, True)
+                Core.DDA.Update("InventoryAdjustmentDetails", myValues, "DetailID=" & DetailID)
 
             Else
                 'insert, in this page's count session
@@ -135,7 +130,7 @@ Public Class CycleCount
             Dim rows As Integer = BL.InventoryAdjustments.UpdateInventoryAdjustmentDetail(myValues, ISessionID)
 
             If rows > 0 Then
-                Dim i As Integer = BL.InventoryAdjustments.UpdateInventoryAfterProcessing(ISessionID)
+                BL.InventoryAdjustments.UpdateInventoryAfterProcessing(ISessionID)
             End If
             rgProductInventory.DataBind()
 

@@ -17,18 +17,18 @@ Partial Class Home
                         .InnerHtml &= "<div class='single-product'>"
                         .InnerHtml &= " <div class='product-img'>"
                         .InnerHtml &= "  <a href='#'>"
-                        Using dtr2 = BL.Files.GetFiles(CStr(BRALEVO.Helpers.Core.ValueOrDefault(dtr("FileIds"), "", True, True, True, True, False, True, True, Nothing, Nothing)))
+                        Using dtr2 = BL.Files.GetFiles(CStr(BRALEVO.Helpers.Core.ValueOrDefault(dtr("FileIds"), "")))
                             If dtr2.Read Then
-                                .InnerHtml &= "   <img class='primary-image' src='" & Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr2("FilePath"), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString) & "' alt=''/>"
+                                .InnerHtml &= "   <img class='primary-image' src='" & Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr2("FilePath"), "").ToString) & "' alt=''/>"
                             End If
                         End Using
                         .InnerHtml &= "  </a>"
                         .InnerHtml &= " </div>"
                         .InnerHtml &= " <div class='product-content'>"
                         .InnerHtml &= "  <div class='price-box'>"
-                        .InnerHtml &= "   <span class='special-price'>$" & Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr("Price"), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString) & "</span>"
+                        .InnerHtml &= "   <span class='special-price'>$" & Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr("Price"), "").ToString) & "</span>"
                         .InnerHtml &= "  </div>"
-                        .InnerHtml += "  <h2 class='product-name'><a href='#'>" + Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr("ProductName"), "", True, True, True, True, False, True, True, Nothing, Nothing)) + "</a></h2>"
+                        .InnerHtml += "  <h2 class='product-name'><a href='#'>" + Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr("ProductName"), "")) + "</a></h2>"
                         .InnerHtml &= "  <div class='pro-rating'>"
                         .InnerHtml &= "   <div class='pro_one'>"
                         .InnerHtml &= "    <a href='#'><i class='fa fa-star-o'></i></a>"

@@ -25,12 +25,12 @@ Partial Class Main
                         .InnerHtml &= "<span class='cat-thumb'>"
                         .InnerHtml &= "<img alt='' src='img/icon/3.png'>"
                         .InnerHtml &= "</span>"
-                        .InnerHtml += Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr("CategoryName"), "", True, True, True, True, False, True, True, Nothing, Nothing))
+                        .InnerHtml += Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr("CategoryName"), ""))
                         .InnerHtml &= "</a>"
                         .InnerHtml &= "</li>"
                     End With
                     With div_search_categories
-                        .InnerHtml += "<option value='" & dtr("CategoryID").ToString & "'>" + Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr("CategoryName"), "", True, True, True, True, False, True, True, Nothing, Nothing)) + "</option>"
+                        .InnerHtml += "<option value='" & dtr("CategoryID").ToString & "'>" + Server.HtmlEncode(BRALEVO.Helpers.Core.ValueOrDefault(dtr("CategoryName"), "")) + "</option>"
                     End With
                 Loop
                 With div_categories

@@ -5,12 +5,12 @@ Namespace BL
 Public Module Categories
 
     Public Function InsertCategory(dict As Dictionary(Of String, Object)) As Integer
-        Return Core.DDA.Insert("Categories", dict, True, "", "")
+        Return Core.DDA.Insert("Categories", dict)
     End Function
 
     Public Function GetAllCategories() As IDataReader
         Dim query As String = "SELECT * FROM Categories Order By CategoryID DESC"
-        Return Core.DDA.SelectData(query, "", "")
+        Return Core.DDA.SelectData(query)
     End Function
 
     Public Function GetCategories(searchFor As String, criteria As String, startRowIndex As Integer, maximumRows As Integer, SortBy As String) As IDataReader
@@ -18,12 +18,12 @@ Public Module Categories
         If (SortBy = "") Then
             SortBy = " CreatedDate Desc"
         End If
-        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy, Nothing, "", "")
+        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy)
     End Function
 
     Public Function CategoriesCount(searchFor As String, criteria As String) As Integer
         Dim query As String = "SELECT * FROM Categories "
-        Return Core.DDA.SelectDataCount(query, "", "")
+        Return Core.DDA.SelectDataCount(query)
     End Function
 
 End Module

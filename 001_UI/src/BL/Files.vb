@@ -20,7 +20,7 @@ Public Module Files
         Dim ParameterValues As New Dictionary(Of String, Object)
         ParameterValues.Add("FileID", FileID)
 
-        Return Core.DDA.SelectData(Source, ParameterValues, "", "")
+        Return Core.DDA.SelectData(Source, ParameterValues)
     End Function
 
     Public Function DeleteFile(FileID As Integer) As Integer
@@ -43,7 +43,7 @@ Public Module Files
 
         ' FileID is an Integer, so the condition text holds only an optional minus sign and
         ' digits.
-        Return Core.DDA.Delete("FileUploads", ("FileID = " + BRALEVO.Helpers.Core.MakeSQLCompliant(FileID.ToString) + " "), False, "IsActive", True)
+        Return Core.DDA.Delete("FileUploads", ("FileID = " + BRALEVO.Helpers.Core.MakeSQLCompliant(FileID.ToString) + " "), False)
     End Function
 
     Public Function SaveFile(file As Telerik.Web.UI.UploadedFile, section As String) As Integer
@@ -77,7 +77,7 @@ Public Module Files
             Next
         End If
 
-        Core.DDA.Insert(ReferenceTableName, dict, True, "", "")
+        Core.DDA.Insert(ReferenceTableName, dict)
 
         Return FileID
     End Function
@@ -142,7 +142,7 @@ Public Module Files
             If Integer.TryParse(part.Trim(), id) Then ids.Add(id.ToString())
         Next
         Dim query As String = "SELECT * FROM FileUploads WHERE FileID IN (" & String.Join(",", ids.DefaultIfEmpty("NULL")) & ")"
-        Return Core.DDA.SelectData(query, "", "")
+        Return Core.DDA.SelectData(query)
     End Function
 
     Private Function SaveToDatabase(name As String, contentType As String, data As Byte(), description As String, section As String) As Integer
@@ -159,7 +159,7 @@ Public Module Files
         dict.Add("UploadedDate", Now)
         dict.Add("UploadedByID", Core.UserID)
 
-        Dim FileID As Integer = Core.DDA.Insert("FileUploads", dict, True, "", "")
+        Dim FileID As Integer = Core.DDA.Insert("FileUploads", dict)
         Return FileID
     End Function
 
@@ -192,7 +192,7 @@ Public Module Files
         dict.Add("UploadedDate", Now)
         dict.Add("UploadedByID", Core.UserID)
 
-        Dim FileID As Integer = Core.DDA.Insert("FileUploads", dict, True, "", "")
+        Dim FileID As Integer = Core.DDA.Insert("FileUploads", dict)
         Return FileID
     End Function
 End Module

@@ -7,7 +7,7 @@ Public Module InventoryAdjustments
 
 
     Public Function InsertInventoryAdjustments(dict As Dictionary(Of String, Object)) As Integer
-        Dim InventoryAdjustmentID As Integer = Core.DDA.Insert("InventoryAdjustmentSessions", dict, True, "", "")
+        Dim InventoryAdjustmentID As Integer = Core.DDA.Insert("InventoryAdjustmentSessions", dict)
         ' The snapshot runs right after the session row exists, so OriginalQuantity is the stock
         ' at session creation.
         InsertProductsForInventoryAdjustment(InventoryAdjustmentID)
@@ -15,12 +15,12 @@ Public Module InventoryAdjustments
     End Function
 
     Public Function UpdateInventoryAdjustments(dict As Dictionary(Of String, Object), InventorySessionID As Integer) As Integer
-        Return Core.DDA.Update("InventoryAdjustmentSessions", dict, "InventorySessionID=" & InventorySessionID, True)
+        Return Core.DDA.Update("InventoryAdjustmentSessions", dict, "InventorySessionID=" & InventorySessionID)
     End Function
 
-    Public Function DeleteColor(InventorySessionID As Integer) As Integer
+    Public Function DeleteInventoryAdjustments(InventorySessionID As Integer) As Integer
         ' Only the session row is deleted. Its detail rows are left as they are.
-        Return Core.DDA.Delete("InventoryAdjustmentSessions", "InventorySessionID=" & InventorySessionID, False, "IsActive", True)
+        Return Core.DDA.Delete("InventoryAdjustmentSessions", "InventorySessionID=" & InventorySessionID, False)
     End Function
 
     Public Function InsertProductsForInventoryAdjustment(InventoryAdjustmentID As Integer) As Integer
@@ -34,7 +34,7 @@ Public Module InventoryAdjustments
 
     Public Function GetAllInventorySessions() As IDataReader
         Dim query As String = "SELECT * FROM InventoryAdjustmentSessions Order By InventorySessionID DESC"
-        Return Core.DDA.SelectData(query, "", "")
+        Return Core.DDA.SelectData(query)
     End Function
 
 
@@ -45,7 +45,7 @@ Public Module InventoryAdjustments
             SortBy = " CreatedDate Desc"
         End If
 
-        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy, Nothing, "", "")
+        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy)
     End Function
 
 
@@ -53,7 +53,7 @@ Public Module InventoryAdjustments
 
         Dim query As String = "SELECT * FROM InventoryAdjustmentSessions "
 
-        Return Core.DDA.SelectDataCount(query, "", "")
+        Return Core.DDA.SelectDataCount(query)
     End Function
 
     Public Function GetInventoryAdjustmentDetails(searchFor As String, criteria As String, startRowIndex As Integer, maximumRows As Integer, SortBy As String) As IDataReader
@@ -62,21 +62,21 @@ Public Module InventoryAdjustments
         Dim query As String = "SELECT InventoryAdjustmentDetails.*, Products.ProductName FROM Products LEFT JOIN InventoryAdjustmentDetails ON Products.ProductID = InventoryAdjustmentDetails.ProductID "
         If (searchFor <> "") Then
             ' Single quotes are doubled, but % and _ in searchFor still act as LIKE wildcards.
-            query += "" & " WHERE (Products.ProductName LIKE '%" & searchFor.Replace("'", "''") & "%') "
+            query += " WHERE (Products.ProductName LIKE '%" & searchFor.Replace("'", "''") & "%') "
         End If
         ' criteria is raw SQL appended as it stands. The base query has no WHERE, so AND is used
         ' only after a name search.
         If (criteria <> "") Then
             If (query.Contains("WHERE") = False) Then
-                query += "" & " WHERE " & criteria
+                query += " WHERE " & criteria
             Else
-                query += "" & " AND " & criteria
+                query += " AND " & criteria
             End If
         End If
         If (SortBy = "") Then
             SortBy = " ProductName ASC"
         End If
-        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy, Nothing, "", "")
+        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy)
     End Function
 
 
@@ -86,30 +86,30 @@ Public Module InventoryAdjustments
         ' paged rows.
         Dim query As String = "SELECT InventoryAdjustmentDetails.*, Products.ProductName FROM Products LEFT JOIN InventoryAdjustmentDetails ON Products.ProductID = InventoryAdjustmentDetails.ProductID "
         If (searchFor <> "") Then
-            query += "" & " WHERE (Products.ProductName LIKE '%" & searchFor.Replace("'", "''") & "%') "
+            query += " WHERE (Products.ProductName LIKE '%" & searchFor.Replace("'", "''") & "%') "
         End If
         If (criteria <> "") Then
             If (query.Contains("WHERE") = False) Then
-                query += "" & " WHERE " & criteria
+                query += " WHERE " & criteria
             Else
-                query += "" & " AND " & criteria
+                query += " AND " & criteria
             End If
         End If
-        Return Core.DDA.SelectDataCount(query, "", "")
+        Return Core.DDA.SelectDataCount(query)
     End Function
 
     Public Function InsertInventoryAdjustmentDetails(dict As Dictionary(Of String, Object)) As Integer
-        Return Core.DDA.Insert("InventoryAdjustmentDetails", dict, True, "", "")
+        Return Core.DDA.Insert("InventoryAdjustmentDetails", dict)
     End Function
 
     Public Function UpdateInventoryAdjustmentDetail(dict As Dictionary(Of String, Object), InventorySessionID As Integer) As Integer
         ' The condition is on InventorySessionID, so the values go to every detail row of that
         ' session.
-        Return Core.DDA.Update("InventoryAdjustmentDetails", dict, "InventorySessionID=" & InventorySessionID, True)
+        Return Core.DDA.Update("InventoryAdjustmentDetails", dict, "InventorySessionID=" & InventorySessionID)
     End Function
 
     Public Function DeleteInventoryAdjustmentDetail(DetailID As Integer) As Integer
-        Return Core.DDA.Delete("InventoryAdjustmentDetails", "DetailID=" & DetailID, False, "IsActive", True)
+        Return Core.DDA.Delete("InventoryAdjustmentDetails", "DetailID=" & DetailID, False)
     End Function
 
     Public Function UpdateInventoryAfterProcessing(InventorySessionID As Integer) As Integer

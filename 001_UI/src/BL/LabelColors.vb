@@ -6,22 +6,22 @@ Public Module LabelColors
 
 
     Public Function InsertLabelColor(dict As Dictionary(Of String, Object)) As Integer
-        Return Core.DDA.Insert("LabelColors", dict, True, "", "")
+        Return Core.DDA.Insert("LabelColors", dict)
     End Function
 
     Public Function UpdateLabelColor(dict As Dictionary(Of String, Object), LabelColorID As Integer) As Integer
-        Return Core.DDA.Update("LabelColors", dict, "LabelColorID=" & LabelColorID, True)
+        Return Core.DDA.Update("LabelColors", dict, "LabelColorID=" & LabelColorID)
     End Function
 
     Public Function DeleteLabelColor(LabelColorID As Integer) As Integer
         ' The id is an Integer, so the condition holds only digits.
-        Return Core.DDA.Delete("LabelColors", "LabelColorID=" & LabelColorID, False, "IsActive", True)
+        Return Core.DDA.Delete("LabelColors", "LabelColorID=" & LabelColorID, False)
     End Function
 
     Public Function GetAllLabelColors() As IDataReader
         ' Ordered by id, highest first.
         Dim query As String = "SELECT * FROM LabelColors Order By LabelColorID DESC"
-        Return Core.DDA.SelectData(query, "", "")
+        Return Core.DDA.SelectData(query)
     End Function
 
 
@@ -31,7 +31,7 @@ Public Module LabelColors
         If (SortBy = "") Then
             SortBy = " CreatedDate Desc"
         End If
-        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy, Nothing, "", "")
+        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy)
     End Function
 
 
@@ -39,7 +39,7 @@ Public Module LabelColors
         ' Same base query as GetLabelColors, so the count matches the paged rows.
         Dim query As String = "SELECT * FROM LabelColors "
 
-        Return Core.DDA.SelectDataCount(query, "", "")
+        Return Core.DDA.SelectDataCount(query)
     End Function
 
 End Module

@@ -6,22 +6,22 @@ Public Module LabelSizes
 
 
     Public Function InsertLabelSize(dict As Dictionary(Of String, Object)) As Integer
-        Return Core.DDA.Insert("LabelSizes", dict, True, "", "")
+        Return Core.DDA.Insert("LabelSizes", dict)
     End Function
 
     Public Function UpdateLabelSize(dict As Dictionary(Of String, Object), LabelSizeID As Integer) As Integer
-        Return Core.DDA.Update("LabelSizes", dict, "LabelSizeID=" & LabelSizeID, True)
+        Return Core.DDA.Update("LabelSizes", dict, "LabelSizeID=" & LabelSizeID)
     End Function
 
     Public Function DeleteLabelSize(LabelSizeID As Integer) As Integer
         ' The id is an Integer, so the condition holds only digits.
-        Return Core.DDA.Delete("LabelSizes", "LabelSizeID=" & LabelSizeID, False, "IsActive", True)
+        Return Core.DDA.Delete("LabelSizes", "LabelSizeID=" & LabelSizeID, False)
     End Function
 
     Public Function GetAllLabelSizes() As IDataReader
         ' Ordered by id, highest first.
         Dim query As String = "SELECT * FROM LabelSizes Order By LabelSizeID DESC"
-        Return Core.DDA.SelectData(query, "", "")
+        Return Core.DDA.SelectData(query)
     End Function
 
 
@@ -31,7 +31,7 @@ Public Module LabelSizes
         If (SortBy = "") Then
             SortBy = " CreatedDate Desc"
         End If
-        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy, Nothing, "", "")
+        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy)
     End Function
 
 
@@ -39,7 +39,7 @@ Public Module LabelSizes
         ' Same base query as GetLabelSizes, so the count matches the paged rows.
         Dim query As String = "SELECT * FROM LabelSizes "
 
-        Return Core.DDA.SelectDataCount(query, "", "")
+        Return Core.DDA.SelectDataCount(query)
     End Function
 
 End Module

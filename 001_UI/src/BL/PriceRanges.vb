@@ -6,22 +6,22 @@ Public Module PriceRanges
 
 
     Public Function InsertPriceRange(dict As Dictionary(Of String, Object)) As Integer
-        Return Core.DDA.Insert("PriceRanges", dict, True, "", "")
+        Return Core.DDA.Insert("PriceRanges", dict)
     End Function
 
     Public Function UpdatePriceRange(dict As Dictionary(Of String, Object), PriceRangeID As Integer) As Integer
-        Return Core.DDA.Update("PriceRanges", dict, "PriceRangeID=" & PriceRangeID, True)
+        Return Core.DDA.Update("PriceRanges", dict, "PriceRangeID=" & PriceRangeID)
     End Function
 
     Public Function DeletePriceRange(PriceRangeID As Integer) As Integer
         ' The id is an Integer, so the condition holds only digits.
-        Return Core.DDA.Delete("PriceRanges", "PriceRangeID=" & PriceRangeID, False, "IsActive", True)
+        Return Core.DDA.Delete("PriceRanges", "PriceRangeID=" & PriceRangeID, False)
     End Function
 
     Public Function GetAllPriceRanges() As IDataReader
         ' Ordered by id, highest first.
         Dim query As String = "SELECT * FROM PriceRanges Order By PriceRangeID DESC"
-        Return Core.DDA.SelectData(query, "", "")
+        Return Core.DDA.SelectData(query)
     End Function
 
 
@@ -31,7 +31,7 @@ Public Module PriceRanges
         If (SortBy = "") Then
             SortBy = " CreatedDate Desc"
         End If
-        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy, Nothing, "", "")
+        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy)
     End Function
 
 
@@ -39,7 +39,7 @@ Public Module PriceRanges
         ' Same base query as GetPriceRanges, so the count matches the paged rows.
         Dim query As String = "SELECT * FROM PriceRanges "
 
-        Return Core.DDA.SelectDataCount(query, "", "")
+        Return Core.DDA.SelectDataCount(query)
     End Function
 
 End Module

@@ -6,21 +6,21 @@ Public Module Products
 
 
     Public Function InsertProduct(dict As Dictionary(Of String, Object)) As Integer
-        Return Core.DDA.Insert("Products", dict, True, "", "")
+        Return Core.DDA.Insert("Products", dict)
     End Function
 
     Public Function UpdateProduct(dict As Dictionary(Of String, Object), ProductID As Integer) As Integer
-        Return Core.DDA.Update("Products", dict, "ProductID=" & ProductID, True)
+        Return Core.DDA.Update("Products", dict, "ProductID=" & ProductID)
     End Function
 
     Public Function DeleteProduct(ProductID As Integer) As Integer
         ' The id is an Integer, so the condition holds only digits.
-        Return Core.DDA.Delete("Products", "ProductID=" & ProductID, False, "IsActive", True)
+        Return Core.DDA.Delete("Products", "ProductID=" & ProductID, False)
     End Function
 
     Public Function GetAllProducts() As IDataReader
         Dim query As String = "SELECT * FROM Products Order By ProductID DESC"
-        Return Core.DDA.SelectData(query, "", "")
+        Return Core.DDA.SelectData(query)
     End Function
 
 
@@ -30,7 +30,7 @@ Public Module Products
         If (SortBy = "") Then
             SortBy = " CreatedDate Desc"
         End If
-        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy, Nothing, "", "")
+        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy)
     End Function
 
 
@@ -38,13 +38,13 @@ Public Module Products
         ' Same base query as GetProducts, so the count matches the paged rows.
         Dim query As String = "SELECT * FROM Products "
 
-        Return Core.DDA.SelectDataCount(query, "", "")
+        Return Core.DDA.SelectDataCount(query)
     End Function
 
     Public Function GetProductByProductID(ProductID As Integer) As IDataReader
         Dim query As String = "SELECT * FROM Products WHERE ProductID = " & ProductID
 
-        Return Core.DDA.SelectData(query, "", "")
+        Return Core.DDA.SelectData(query)
     End Function
 
     ''' <summary>

@@ -6,22 +6,22 @@ Public Module TapeColors
 
 
     Public Function InsertTapeColor(dict As Dictionary(Of String, Object)) As Integer
-        Return Core.DDA.Insert("TapeColors", dict, True, "", "")
+        Return Core.DDA.Insert("TapeColors", dict)
     End Function
 
     Public Function UpdateTapeColor(dict As Dictionary(Of String, Object), TapeColorID As Integer) As Integer
-        Return Core.DDA.Update("TapeColors", dict, "TapeColorID=" & TapeColorID, True)
+        Return Core.DDA.Update("TapeColors", dict, "TapeColorID=" & TapeColorID)
     End Function
 
     Public Function DeleteTapeColor(TapeColorID As Integer) As Integer
         ' The id is an Integer, so the condition holds only digits.
-        Return Core.DDA.Delete("TapeColors", "TapeColorID=" & TapeColorID, False, "IsActive", True)
+        Return Core.DDA.Delete("TapeColors", "TapeColorID=" & TapeColorID, False)
     End Function
 
     Public Function GetAllTapeColors() As IDataReader
         ' Sorted by colour name, unlike the other lookup lists, which are sorted by id.
         Dim query As String = "SELECT * FROM TapeColors Order By TapeColor ASC"
-        Return Core.DDA.SelectData(query, "", "")
+        Return Core.DDA.SelectData(query)
     End Function
 
 
@@ -31,7 +31,7 @@ Public Module TapeColors
         If (SortBy = "") Then
             SortBy = " CreatedDate Desc"
         End If
-        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy, Nothing, "", "")
+        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy)
     End Function
 
 
@@ -39,7 +39,7 @@ Public Module TapeColors
         ' Same base query as GetTapeColors, so the count matches the paged rows.
         Dim query As String = "SELECT * FROM TapeColors "
 
-        Return Core.DDA.SelectDataCount(query, "", "")
+        Return Core.DDA.SelectDataCount(query)
     End Function
 
 End Module

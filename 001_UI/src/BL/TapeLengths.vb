@@ -6,22 +6,22 @@ Public Module TapeLengths
 
 
     Public Function InsertTapeLength(dict As Dictionary(Of String, Object)) As Integer
-        Return Core.DDA.Insert("TapeLengths", dict, True, "", "")
+        Return Core.DDA.Insert("TapeLengths", dict)
     End Function
 
     Public Function UpdateTapeLength(dict As Dictionary(Of String, Object), TapeLengthID As Integer) As Integer
-        Return Core.DDA.Update("TapeLengths", dict, "TapeLengthID=" & TapeLengthID, True)
+        Return Core.DDA.Update("TapeLengths", dict, "TapeLengthID=" & TapeLengthID)
     End Function
 
     Public Function DeleteTapeLength(TapeLengthID As Integer) As Integer
         ' The id is an Integer, so the condition holds only digits.
-        Return Core.DDA.Delete("TapeLengths", "TapeLengthID=" & TapeLengthID, False, "IsActive", True)
+        Return Core.DDA.Delete("TapeLengths", "TapeLengthID=" & TapeLengthID, False)
     End Function
 
     Public Function GetAllTapeLengths() As IDataReader
         ' Ordered by id, highest first.
         Dim query As String = "SELECT * FROM TapeLengths Order By TapeLengthID DESC"
-        Return Core.DDA.SelectData(query, "", "")
+        Return Core.DDA.SelectData(query)
     End Function
 
 
@@ -31,7 +31,7 @@ Public Module TapeLengths
         If (SortBy = "") Then
             SortBy = " CreatedDate Desc"
         End If
-        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy, Nothing, "", "")
+        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy)
     End Function
 
 
@@ -39,7 +39,7 @@ Public Module TapeLengths
         ' Same base query as GetTapeLengths, so the count matches the paged rows.
         Dim query As String = "SELECT * FROM TapeLengths "
 
-        Return Core.DDA.SelectDataCount(query, "", "")
+        Return Core.DDA.SelectDataCount(query)
     End Function
 
 End Module

@@ -6,22 +6,22 @@ Public Module TapeWidths
 
 
     Public Function InsertTapeWidth(dict As Dictionary(Of String, Object)) As Integer
-        Return Core.DDA.Insert("TapeWidths", dict, True, "", "")
+        Return Core.DDA.Insert("TapeWidths", dict)
     End Function
 
     Public Function UpdateTapeWidth(dict As Dictionary(Of String, Object), TapeWidthID As Integer) As Integer
-        Return Core.DDA.Update("TapeWidths", dict, "TapeWidthID=" & TapeWidthID, True)
+        Return Core.DDA.Update("TapeWidths", dict, "TapeWidthID=" & TapeWidthID)
     End Function
 
     Public Function DeleteTapeWidth(TapeWidthID As Integer) As Integer
         ' The id is an Integer, so the condition holds only digits.
-        Return Core.DDA.Delete("TapeWidths", "TapeWidthID=" & TapeWidthID, False, "IsActive", True)
+        Return Core.DDA.Delete("TapeWidths", "TapeWidthID=" & TapeWidthID, False)
     End Function
 
     Public Function GetAllTapeWidths() As IDataReader
         ' Ordered by id, highest first.
         Dim query As String = "SELECT * FROM TapeWidths Order By TapeWidthID DESC"
-        Return Core.DDA.SelectData(query, "", "")
+        Return Core.DDA.SelectData(query)
     End Function
 
 
@@ -31,7 +31,7 @@ Public Module TapeWidths
         If (SortBy = "") Then
             SortBy = " CreatedDate Desc"
         End If
-        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy, Nothing, "", "")
+        Return Core.DDA.SelectDataPaginated(query, startRowIndex, maximumRows, SortBy)
     End Function
 
 
@@ -39,7 +39,7 @@ Public Module TapeWidths
         ' Same base query as GetTapeWidths, so the count matches the paged rows.
         Dim query As String = "SELECT * FROM TapeWidths "
 
-        Return Core.DDA.SelectDataCount(query, "", "")
+        Return Core.DDA.SelectDataCount(query)
     End Function
 
 End Module

@@ -2,20 +2,20 @@ Namespace BL
 Public Module Users
 
     Public Function InsertUser(dict As Dictionary(Of String, Object)) As Integer
-        Return Core.DDA.Insert("Users", dict, True, "", "")
+        Return Core.DDA.Insert("Users", dict)
     End Function
 
     Public Function UpdateUser(dict As Dictionary(Of String, Object), UserID As Integer) As Integer
-        Return Core.DDA.Update("Users", dict, "UserID=" & UserID, True)
+        Return Core.DDA.Update("Users", dict, "UserID=" & UserID)
     End Function
 
     Public Function DeleteUser(UserID As Integer) As Integer
-        Return Core.DDA.Delete("Users", "UserID=" & UserID, False, "IsActive", True)
+        Return Core.DDA.Delete("Users", "UserID=" & UserID, False)
     End Function
 
     Public Function GetAllUsers() As IDataReader
         Dim sqlstr As String = "SELECT * FROM Users"
-        Return Core.DDA.SelectData(sqlstr, "", "")
+        Return Core.DDA.SelectData(sqlstr)
     End Function
 
 #Region "Kendo UI"
@@ -26,14 +26,14 @@ Public Module Users
             SortBy = " User ASC"
         End If
 
-        Return Core.DDA.SelectDataPaginated(sqlstr, startRowIndex, maximumRows, SortBy, Nothing, "", "")
+        Return Core.DDA.SelectDataPaginated(sqlstr, startRowIndex, maximumRows, SortBy)
 
     End Function
 
     Public Function GetUsersCount(ByVal searchFor As String, criteria As String) As Integer
         Dim sqlstr As String = "SELECT * FROM Users "
 
-        Return Core.DDA.SelectDataCount(sqlstr, "", "")
+        Return Core.DDA.SelectDataCount(sqlstr)
     End Function
 
 #End Region
@@ -44,7 +44,7 @@ Public Module Users
         Dim dict As New Dictionary(Of String, Object)
         dict.Add("Username", Username)
 
-        Using dtr As IDataReader = Core.DDA.SelectData(sqlstr, dict, "", "")
+        Using dtr As IDataReader = Core.DDA.SelectData(sqlstr, dict)
             If dtr.Read Then
                 result = True
             End If
@@ -56,11 +56,10 @@ Public Module Users
 
     Public Function GetUserByUserID(UserID As String) As IDataReader
         Dim sqlstr As String = "SELECT * FROM Users WHERE UserID = @UserID"
-        Dim result As Boolean = False
         Dim dict As New Dictionary(Of String, Object)
         dict.Add("UserID", UserID)
 
-        Return Core.DDA.SelectData(sqlstr, dict, "", "")
+        Return Core.DDA.SelectData(sqlstr, dict)
     End Function
 
     Public Function AuthenticateUser(username As String, password As String) As Boolean
@@ -72,7 +71,7 @@ Public Module Users
         dict.Add("username", username)
         dict.Add("password", password)
 
-        Dim COUNT As Integer = Core.DDA.SelectDataCount(SQL, dict, "", "")
+        Dim COUNT As Integer = Core.DDA.SelectDataCount(SQL, dict)
 
         If COUNT > 0 Then
             result = True
@@ -87,7 +86,7 @@ Public Module Users
         Dim result As String = ""
         Using DTR As IDataReader = GetUserByUserID(CStr(UserID))
             If DTR.Read Then
-                result = BRALEVO.Helpers.Core.ValueOrDefault(DTR("Role"), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString
+                result = BRALEVO.Helpers.Core.ValueOrDefault(DTR("Role"), "").ToString
             End If
             DTR.Close()
         End Using
@@ -102,9 +101,9 @@ Public Module Users
 
         Dim result As String = ""
 
-        Using DTR As IDataReader = Core.DDA.SelectData(SQL, dict, "", "")
+        Using DTR As IDataReader = Core.DDA.SelectData(SQL, dict)
             If DTR.Read Then
-                result = BRALEVO.Helpers.Core.ValueOrDefault(DTR("Role"), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString
+                result = BRALEVO.Helpers.Core.ValueOrDefault(DTR("Role"), "").ToString
             End If
         End Using
 
@@ -118,9 +117,9 @@ Public Module Users
 
         Dim result As Integer = 0
 
-        Using DTR As IDataReader = Core.DDA.SelectData(SQL, dict, "", "")
+        Using DTR As IDataReader = Core.DDA.SelectData(SQL, dict)
             If DTR.Read Then
-                result = BRALEVO.Helpers.Core.ValueOrDefault(DTR("UseriD"), 0, True, True, True, True, False, True, True, Nothing, Nothing)
+                result = BRALEVO.Helpers.Core.ValueOrDefault(DTR("UserID"), 0)
             End If
         End Using
 
@@ -133,9 +132,9 @@ Public Module Users
         Dim dict As New Dictionary(Of String, Object)
         dict.Add("Username", username)
 
-        Using DTR As IDataReader = Core.DDA.SelectData(SQL, dict, "", "")
+        Using DTR As IDataReader = Core.DDA.SelectData(SQL, dict)
             If DTR.Read Then
-                result = BRALEVO.Helpers.Core.ValueOrDefault(DTR("UserTypeID"), 0, True, True, True, True, False, True, True, Nothing, Nothing)
+                result = BRALEVO.Helpers.Core.ValueOrDefault(DTR("UserTypeID"), 0)
             End If
             DTR.Close()
         End Using
@@ -146,15 +145,15 @@ Public Module Users
     Public Function GetUserNameByUserID(userid As Integer, Optional isfull As Boolean = False, Optional FL As Boolean = False) As String
         Dim sqlStr As String = "SELECT * FROM Users WHERE UserID = " & userid
         Dim result As String = ""
-        Using dtr As IDataReader = Core.DDA.SelectData(sqlStr, "", "")
+        Using dtr As IDataReader = Core.DDA.SelectData(sqlStr)
             If dtr.Read Then
                 If Not isfull Then
-                    result = BRALEVO.Helpers.Core.ValueOrDefault(dtr("FirstName"), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString
+                    result = BRALEVO.Helpers.Core.ValueOrDefault(dtr("FirstName"), "").ToString
                 Else
                     If Not FL Then
-                        result = BRALEVO.Helpers.Core.ConcatCSV(BRALEVO.Helpers.Core.ValueOrDefault(dtr("LastName"), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString, CStr(BRALEVO.Helpers.Core.ValueOrDefault(dtr("FirstName"), "", True, True, True, True, False, True, True, Nothing, Nothing)), ", ").ToString
+                        result = BRALEVO.Helpers.Core.ConcatCSV(BRALEVO.Helpers.Core.ValueOrDefault(dtr("LastName"), "").ToString, CStr(BRALEVO.Helpers.Core.ValueOrDefault(dtr("FirstName"), "")), ", ")
                     Else
-                        result = BRALEVO.Helpers.Core.ConcatCSV(BRALEVO.Helpers.Core.ValueOrDefault(dtr("FirstName"), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString, CStr(BRALEVO.Helpers.Core.ValueOrDefault(dtr("LastName"), "", True, True, True, True, False, True, True, Nothing, Nothing)), " ").ToString
+                        result = BRALEVO.Helpers.Core.ConcatCSV(BRALEVO.Helpers.Core.ValueOrDefault(dtr("FirstName"), "").ToString, CStr(BRALEVO.Helpers.Core.ValueOrDefault(dtr("LastName"), "")), " ")
                     End If
                 End If
             End If
@@ -167,9 +166,9 @@ Public Module Users
     Public Function GetRoleByUserID(UserID As Integer) As String
         Dim SQL As String = "SELECT ROLES.* FROM Roles LEFT JOIN Users ON Users.RoleID = Roles.UserTypeID WHERE Users.UserID = " & UserID
         Dim Result As String = ""
-        Using DTR As IDataReader = Core.DDA.SelectData(SQL, "", "")
+        Using DTR As IDataReader = Core.DDA.SelectData(SQL)
             If DTR.Read Then
-                Result = BRALEVO.Helpers.Core.ValueOrDefault(DTR("Role"), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString
+                Result = BRALEVO.Helpers.Core.ValueOrDefault(DTR("Role"), "").ToString
             End If
             DTR.Close()
         End Using
