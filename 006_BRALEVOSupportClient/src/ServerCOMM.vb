@@ -52,7 +52,7 @@ Public Class ServerCOMM
     Public Sub Initialize()
         ' The fallback here is 15 * 60000 = 900000 ms, or 15 minutes. It replaces the 5000 ms
         ' field default.
-        PollingInterval = CInt(Core.ValueOrDefault(Core.GetAppSetting("Support.COMM.PollingInterval"), 15 * 60000, True, True, True, True, True, True, True, Nothing, Nothing))
+        PollingInterval = CInt(Core.ValueOrDefault(Core.GetAppSetting("Support.COMM.PollingInterval"), 15 * 60000, DefaultOnInvalidDataType:=True))
     End Sub
 
     Dim startTime As DateTime
