@@ -173,8 +173,7 @@ Public NotInheritable Class NotificationManager
     Public Shared ReadOnly Property ProcessorTimeoutInHours As Double
         Get
             ' Defaults to 1 hour when the setting is not given.
-            Dim h As Double = ValueOrDefault(Core.GetAppSetting("Notifier.ProcessTimeOutInHours"), 1)
-            Return h
+            Return ValueOrDefault(Core.GetAppSetting("Notifier.ProcessTimeOutInHours"), 1)
         End Get
     End Property
     Private Shared _RetryAttemptsBeforeFail As Integer = -1
@@ -337,7 +336,7 @@ Public NotInheritable Class NotificationManager
         SQL = "SELECT NotificationMessageID FROM NotificationMessages n " & _
             "WHERE DATEDIFF(hour,ProcessorLockTime, GETDATE()) > " & ValueOrDefault(ProcessorTimeoutInHours, 1).ToString & _
             " ORDER BY CreatedDate ASC "
-        Dim listp As List(Of Guid) = CType(ToListOfFirstColumn(DDA.SelectData(SQL)), List(Of Object)).ConvertAll(Function(inp As Object) Guid.Parse(inp.ToString))
+        Dim listp As List(Of Guid) = ToListOfFirstColumn(DDA.SelectData(SQL)).ConvertAll(Function(inp As Object) Guid.Parse(inp.ToString))
         ' we really should not auto-release locks this can cause chaos since a process that has timedout may still be processing the data
     End Sub
 

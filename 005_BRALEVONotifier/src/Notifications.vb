@@ -184,7 +184,7 @@ Public Class Notifications
                     Guid.TryParse(dtr("EventCategoryID").ToString(), EventCategoryID)
                     Dim EventTime As Date
 
-                    Dim EventHasApointment As Boolean = ValueOrDefault(dtr("HasAppointment"), False)
+                    Dim EventHasAppointment As Boolean = ValueOrDefault(dtr("HasAppointment"), False)
                     Dim EventHasCustomer As Boolean = ValueOrDefault(dtr("HasCustomer"), False)
                     Dim EventHasCustomerContact As Boolean = ValueOrDefault(dtr("HasCustomerContact"), False)
                     Dim EventHasVendor As Boolean = ValueOrDefault(dtr("HasVendor"), False)
@@ -260,11 +260,11 @@ Public Class Notifications
                                     ' that fails afterwards still appears in this list.
                                     MatchingNotificationRuleIDs.Add(EventNotificationRuleID)
 
-                                    Dim NotificatoinMethod As NotificationManager.NotificationMethod
+                                    Dim NotificationMethod As NotificationManager.NotificationMethod
                                     ' The match is case-insensitive. A numeric string also
                                     ' parses, even one naming no member; such a value falls to
                                     ' Case Else below and throws.
-                                    If [Enum].TryParse(NotificationMethodId, True, NotificatoinMethod) = False Then
+                                    If [Enum].TryParse(NotificationMethodId, True, NotificationMethod) = False Then
                                         Throw New Exception("Invalid notification method defined in rule.")
                                     End If
 
@@ -272,7 +272,7 @@ Public Class Notifications
                                     ' Only Email builds a message. Any other method throws,
                                     ' and the rethrows below abort all remaining rules and
                                     ' recipients of this event.
-                                    Select Case NotificatoinMethod
+                                    Select Case NotificationMethod
                                         Case NotificationManager.NotificationMethod.Email
                                             NotificationMessageDetailed = ""
                                             ' Short texts over 250 characters are shortened for
@@ -299,7 +299,7 @@ Public Class Notifications
                                             NotificationMessageDetailed = NotificationMessageDetailed & NotificationMessageFooter & vbCrLf
 
                                         Case Else
-                                            Throw New Exception("Notification method """ & NotificatoinMethod.ToString() & """ not implemented.")
+                                            Throw New Exception("Notification method """ & NotificationMethod.ToString() & """ not implemented.")
                                     End Select
 
                                     Dim ListOfDistinctRecipients = New List(Of Tuple(Of String, String, NotifyPersonDetail))
@@ -661,7 +661,6 @@ Public Class Notifications
     ''' </summary>
     Public Shared Sub [RaiseEvent](sender As Object, DDA As DirectDataAccess, EventInfo As EventInfo, ParamArray ParameterValues As Tuple(Of String, Object)())
 
-        Dim para As New EventParameters()
         For Each param As Tuple(Of String, Object) In ParameterValues
             EventInfo.Parameters.Add(param)
         Next

@@ -121,7 +121,7 @@ Partial Public Class PendingNotificationsMonitor
                     If nextCount > 0 Then
                         ' First-column values are parsed as GUIDs. The event passes the IDs on without
                         ' locking the rows.
-                        Dim nextNotification As List(Of Guid) = CType(ToListOfFirstColumn(DDA.SelectData(pendingNextNotificationQuery)), List(Of Object)).ConvertAll(Function(inp) Guid.Parse(inp.ToString))
+                        Dim nextNotification As List(Of Guid) = ToListOfFirstColumn(DDA.SelectData(pendingNextNotificationQuery)).ConvertAll(Function(inp) Guid.Parse(inp.ToString))
                         RaiseEvent NotificationAvailableForProcessing(Me, New NotificationMonitorEventArgs() With {.MessageIDs = nextNotification, .Monitor = Me})
                     End If
                     lastQueryTime = Now
