@@ -88,7 +88,7 @@ Public Class ClientCodeBlock
     End Sub
 
     Private Sub ClientCodeBlock_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.PreRender
-        Dim blockKey As String = Helpers.Core.ValueOrDefault(Me.Key, Me.ClientID, True, True, True, True, False, True, True, Nothing, Nothing).ToString()
+        Dim blockKey As String = Helpers.Core.ValueOrDefault(Me.Key, Me.ClientID).ToString()
         Dim currentManager As System.Web.UI.ScriptManager = System.Web.UI.ScriptManager.GetCurrent(Me.Page)
         Dim code As String
 

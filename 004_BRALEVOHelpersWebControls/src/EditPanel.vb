@@ -112,16 +112,16 @@ Public Class EditPanel
         ' view, then the whole page. The first match wins, and unmatched IDs are ignored
         ' silently.
         If ReadViewTriggerControlID <> "" Then
-            For Each c2t As String In ReadViewTriggerControlID.Split({","}, StringSplitOptions.RemoveEmptyEntries)
-                c2t = c2t.Trim
+            For Each triggerID As String In ReadViewTriggerControlID.Split({","}, StringSplitOptions.RemoveEmptyEntries)
+                triggerID = triggerID.Trim
 
                 Dim tControl As Control = Nothing
-                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursive(c2t)
-                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursiveClientID(c2t)
-                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursive(c2t)
-                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursiveClientID(c2t)
-                If (tControl Is Nothing) Then tControl = Page.FindControlRecursive(c2t)
-                If (tControl Is Nothing) Then tControl = Page.FindControlRecursiveClientID(c2t)
+                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursive(triggerID)
+                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursiveClientID(triggerID)
+                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursive(triggerID)
+                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursiveClientID(triggerID)
+                If (tControl Is Nothing) Then tControl = Page.FindControlRecursive(triggerID)
+                If (tControl Is Nothing) Then tControl = Page.FindControlRecursiveClientID(triggerID)
 
                 If tControl IsNot Nothing Then
                     ' Calling off('click') before on('click') stops handlers from stacking
@@ -134,7 +134,7 @@ Public Class EditPanel
                             });
                       ]]></string>.Value
 
-                    If TypeOf tControl Is WebControl AndAlso TypeOf tControl Is WebControl Then
+                    If TypeOf tControl Is WebControl Then
                         ' Classes are appended only if absent, so repeated PreRender passes
                         ' don't duplicate them.
                         Dim cssClasses() As String = CType(tControl, WebControl).CssClass.Split(" ".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
@@ -146,16 +146,16 @@ Public Class EditPanel
         End If
 
         If EditViewTriggerControlID <> "" Then
-            For Each c2t As String In EditViewTriggerControlID.Split({","}, StringSplitOptions.RemoveEmptyEntries)
-                c2t = c2t.Trim
+            For Each triggerID As String In EditViewTriggerControlID.Split({","}, StringSplitOptions.RemoveEmptyEntries)
+                triggerID = triggerID.Trim
 
                 Dim tControl As Control = Nothing
-                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursive(c2t)
-                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursiveClientID(c2t)
-                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursive(c2t)
-                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursiveClientID(c2t)
-                If (tControl Is Nothing) Then tControl = Page.FindControlRecursive(c2t)
-                If (tControl Is Nothing) Then tControl = Page.FindControlRecursiveClientID(c2t)
+                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursive(triggerID)
+                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursiveClientID(triggerID)
+                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursive(triggerID)
+                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursiveClientID(triggerID)
+                If (tControl Is Nothing) Then tControl = Page.FindControlRecursive(triggerID)
+                If (tControl Is Nothing) Then tControl = Page.FindControlRecursiveClientID(triggerID)
 
                 If tControl IsNot Nothing Then
                     jQueryStartupScript &= <string><![CDATA[
@@ -177,16 +177,16 @@ Public Class EditPanel
 
         ' Save triggers only get CSS classes. No client script is attached to them.
         If SaveTriggerControlID <> "" Then
-            For Each cst As String In SaveTriggerControlID.Split({","}, StringSplitOptions.RemoveEmptyEntries)
-                cst = cst.Trim
+            For Each triggerID As String In SaveTriggerControlID.Split({","}, StringSplitOptions.RemoveEmptyEntries)
+                triggerID = triggerID.Trim
 
                 Dim tControl As Control = Nothing
-                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursive(cst)
-                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursiveClientID(cst)
-                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursive(cst)
-                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursiveClientID(cst)
-                If (tControl Is Nothing) Then tControl = Page.FindControlRecursive(cst)
-                If (tControl Is Nothing) Then tControl = Page.FindControlRecursiveClientID(cst)
+                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursive(triggerID)
+                If (tControl Is Nothing) Then tControl = EditViewContainer.FindControlRecursiveClientID(triggerID)
+                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursive(triggerID)
+                If (tControl Is Nothing) Then tControl = ReadViewContainer.FindControlRecursiveClientID(triggerID)
+                If (tControl Is Nothing) Then tControl = Page.FindControlRecursive(triggerID)
+                If (tControl Is Nothing) Then tControl = Page.FindControlRecursiveClientID(triggerID)
 
                 If tControl IsNot Nothing Then
                     If TypeOf tControl Is WebControl Then

@@ -43,7 +43,7 @@ Public Class GroupRadioButton
         ' The post data is read under the raw GroupName, matching the name written in Render,
         ' not postDataKey.
         Dim s As String = postCollection(Me.GroupName)
-        If (Not (s) Is Nothing) AndAlso (s = Me.Value) Then
+        If s IsNot Nothing AndAlso s = Me.Value Then
             ' The method returns True only when the button becomes checked. Becoming unchecked
             ' raises no change event.
             If Not Me.Checked Then

@@ -30,23 +30,23 @@ Namespace Global.BRALEVO.Helpers.Web.ControlAdapters
         ''' </summary>
         Public ReadOnly Property ViewStateKey() As String
             Get
-                Dim o_str As String = ""
+                Dim key As String = ""
 
-                If Helpers.Core.ValueOrDefault(HttpContext.Current.Items("_ViewStatePersistanceKey"), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString = "" Then
-                    o_str = Helpers.Core.ValueOrDefault(Page.Request.Form("_ViewStatePersistanceKey"), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString()
+                If Helpers.Core.ValueOrDefault(HttpContext.Current.Items("_ViewStatePersistanceKey"), "").ToString = "" Then
+                    key = Helpers.Core.ValueOrDefault(Page.Request.Form("_ViewStatePersistanceKey"), "").ToString()
 
                     ' If no view state key exists for this user in the form of a
                     ' hidden field then generate it as a GUID and write it with the
                     ' Page.ClientScript.RegisterHiddenField() method
-                    If o_str = "" Then
-                        o_str = GenerateGUID()
+                    If key = "" Then
+                        key = GenerateGUID()
                     End If
-                    HttpContext.Current.Items("_ViewStatePersistanceKey") = o_str
+                    HttpContext.Current.Items("_ViewStatePersistanceKey") = key
                 Else
-                    o_str = HttpContext.Current.Items("_ViewStatePersistanceKey").ToString
+                    key = HttpContext.Current.Items("_ViewStatePersistanceKey").ToString
                 End If
 
-                Return o_str
+                Return key
 
             End Get
 
@@ -76,7 +76,7 @@ Namespace Global.BRALEVO.Helpers.Web.ControlAdapters
                     formatter.Serialize(stringWriter, state)
 
                     ' Caching has to expire sometime, so set the time out...
-                    Dim timeOut As Double = Helpers.Core.ValueOrDefault(Helpers.Core.GetAppSetting("HttpCacheViewStateExpireInDays"), -999, True, True, True, True, True, True, True, Nothing, Nothing)
+                    Dim timeOut As Double = Helpers.Core.ValueOrDefault(Helpers.Core.GetAppSetting("HttpCacheViewStateExpireInDays"), -999, DefaultOnInvalidDataType:=True)
 
                     ' Save the viewstate to HttpRuntime.Cache...
                     ' Remember each windows is a session so handling them in the
