@@ -259,12 +259,13 @@ Public Class DBHelper
         Return o
     End Function
 
+    ''' <summary>
+    ''' Adds one parameter to a DbCommand's parameter collection.
+    ''' </summary>
+    ''' <param name="ParameterName">The name of the parameter.</param>
+    ''' <param name="ValueDataType">The DbType of the parameter.</param>
+    ''' <param name="ParameterValue">The value of the parameter.</param>
     Public Sub AddInParameter(ByVal cmd As DbCommand, ParameterName As String, ValueDataType As System.Data.DbType, ParameterValue As Object)
-        ' Add a 0ne parameter to a DbCommand's parameter collection.</summary>
-        ' The name of the parameter.</param>
-        ' The DbType of the parameter.</param>
-        ' The value of the parameter.</param>
-
         Dim param As DbParameter = cmd.CreateParameter
         param.ParameterName = ParameterName
         param.DbType = ValueDataType
@@ -272,9 +273,10 @@ Public Class DBHelper
 
         cmd.Parameters.Add(param)
     End Sub
+    ''' <summary>
+    ''' Adds one parameter to a DbCommand's parameter collection.
+    ''' </summary>
     Public Sub AddInParameter(ByVal cmd As DbCommand, ByVal param As DbParameter)
-        ' Add a 0ne parameter to a DbCommand's parameter collection.</summary>
-
         cmd.Parameters.Add(param)
     End Sub
 #End Region

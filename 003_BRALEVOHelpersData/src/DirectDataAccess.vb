@@ -157,7 +157,7 @@ Public Class DirectDataAccess
         ' While a transaction is open, this returns the shared transacted connection, so every
         ' command joins that transaction. forceNew skips that and always asks the helper for a
         ' separate connection.
-        Return CType(Core.ValueOrDefault(TransactedConnection, db.GetConnection, True, True, True, True, False, True, True, Nothing, Nothing), DbConnection)
+        Return CType(Core.ValueOrDefault(TransactedConnection, db.GetConnection), DbConnection)
     End Function
 
     ''' <summary>
@@ -766,7 +766,7 @@ Public Class DirectDataAccess
         ' The key is always bound as its trimmed string form, typed with the DbType of its
         ' runtime type. A Nothing OriginalID throws, because GetType is called on it. The SQL
         ' text must keep the fixed name @OriginalID.
-        db.AddInParameter(cmd, "@OriginalID", GetDBType(OriginalID.GetType), CType(OriginalID.ToString.Trim, Object))
+        db.AddInParameter(cmd, "@OriginalID", GetDBType(OriginalID.GetType), OriginalID.ToString.Trim)
 
         reader = db.ExecuteReader(cmd, Me.AutoCloseConnection)
         Return reader
@@ -892,7 +892,7 @@ Public Class DirectDataAccess
             sql = "SELECT TOP " & maximumRows & " * FROM (" & sql & ") AS tbl WHERE " & ROWIDFieldName & " > " & startRowIndex & " "
         End If
 
-        SortCriteria = Core.ValueOrDefault(SortCriteria, "", True, True, True, True, False, True, True, Nothing, Nothing).ToString().Trim()
+        SortCriteria = Core.ValueOrDefault(SortCriteria, "").ToString().Trim()
         ' The sort is applied to the outer query after the ROWID filter. An "ORDER BY " prefix
         ' is added when missing, so "Name desc" and "ORDER BY Name desc" give the same SQL.
         If SortCriteria <> "" AndAlso Left(SortCriteria, 9).ToUpper <> "ORDER BY " Then SortCriteria = "ORDER BY " & SortCriteria
@@ -926,7 +926,7 @@ Public Class DirectDataAccess
     ''' <returns>SqlDataReader object</returns>
     ''' <remarks></remarks>
     Public Function SelectDataPaginated(ByVal sql As String, ByVal startRowIndex As Integer, ByVal maximumRows As Integer, Optional ByVal SortCriteria As String = "", Optional ByVal params As Dictionary(Of String, Object) = Nothing, Optional ByVal preSQL As String = "", Optional ByVal postSQL As String = "") As IDataReader
-        Dim orderbySQL As String = Core.ValueOrDefault(SortCriteria, "", True, True, True, True, False, True, True, Nothing, Nothing).ToString().Trim()
+        Dim orderbySQL As String = Core.ValueOrDefault(SortCriteria, "").ToString().Trim()
         If Not IsSQLCe Then
             If orderbySQL <> "" Then
                 If Left(orderbySQL, 9).ToUpper <> "ORDER BY " Then orderbySQL = "ORDER BY " & SortCriteria

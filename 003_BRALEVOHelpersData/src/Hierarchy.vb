@@ -101,7 +101,7 @@ Public Class Hierarchy
         SQL &= "("
         SQL &= "SELECT 0, h." & IDColumnName & ", h." & ParentIDColumnName & " "
         SQL &= "FROM " & TableName & " h where CONVERT(VARCHAR(250), " & "h." & IDColumnName & ") = '" & Replace(StartID, "'", "''") & "' "
-        If BRALEVO.Helpers.Core.ValueOrDefault(StartID, "", True, True, True, True, False, True, True, Nothing, Nothing).ToString = "" Then SQL &= "OR CONVERT(VARCHAR(250), " & "h." & ParentIDColumnName & ") = '" & Replace(StartID, "'", "''") & "' OR h." & ParentIDColumnName & " IS NULL "
+        If BRALEVO.Helpers.Core.ValueOrDefault(StartID, "").ToString = "" Then SQL &= "OR CONVERT(VARCHAR(250), " & "h." & ParentIDColumnName & ") = '" & Replace(StartID, "'", "''") & "' OR h." & ParentIDColumnName & " IS NULL "
         SQL &= "UNION ALL "
         '*** UNION ALL
         '* Now we use the Recursive Nature of CTE
@@ -113,7 +113,7 @@ Public Class Hierarchy
         SQL &= "SELECT * FROM SubNodes "
 
         Dim Result As DataTable
-        Result = BRALEVO.Helpers.Core.ToDataTable(DataAccessBL.SelectData(SQL, "", ""))
+        Result = BRALEVO.Helpers.Core.ToDataTable(DataAccessBL.SelectData(SQL))
         Return Result
 
     End Function
@@ -139,7 +139,7 @@ Public Class Hierarchy
         'Parent ID's equal to 0 might not exist
         If ParentID = 0 Then SQL = SQL & "OR " & ParentIDColumnName & " IS NULL "
 
-        Dim SubDT As DataTable = BRALEVO.Helpers.Core.ToDataTable(DataAccessBL.SelectData(SQL, "", ""))
+        Dim SubDT As DataTable = BRALEVO.Helpers.Core.ToDataTable(DataAccessBL.SelectData(SQL))
 
         'If RefCount = 0, then it's the first and original datatable
         'Set it here and then merge all subsequent datatables
@@ -188,7 +188,7 @@ Public Class Hierarchy
         If IncludeCurrentElement Then
             'Get text of current element
             SQL = "SELECT ISNULL(" & DisplayTextColumnName & ",'') FROM " & TableName & " WHERE " & IDColumnName & " = " & ElementID
-            Text = BRALEVO.Helpers.Core.ValueOrDefault(DataAccessBL.ExecuteScalar(SQL), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString
+            Text = BRALEVO.Helpers.Core.ValueOrDefault(DataAccessBL.ExecuteScalar(SQL), "").ToString
             BreadCrumbString = Prefix & Text.ToString() & Suffix
         End If
 
@@ -199,7 +199,7 @@ Public Class Hierarchy
         If ParentID > 0 Then
             'Get the text of the first parent
             SQL = "SELECT ISNULL(" & DisplayTextColumnName & ",'') FROM " & TableName & " WHERE " & IDColumnName & " = " & ParentID
-            Text = BRALEVO.Helpers.Core.ValueOrDefault(DataAccessBL.ExecuteScalar(SQL), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString
+            Text = BRALEVO.Helpers.Core.ValueOrDefault(DataAccessBL.ExecuteScalar(SQL), "").ToString
             If Not BreadCrumbString = "" Then
                 BreadCrumbString = Prefix & Text.ToString() & Suffix & Seperator & BreadCrumbString
             Else
@@ -214,7 +214,7 @@ Public Class Hierarchy
             If ParentID > 0 Then
                 'Get the text of the nth parent
                 SQL = "SELECT ISNULL(" & DisplayTextColumnName & ",'') FROM " & TableName & " WHERE " & IDColumnName & " = " & ParentID
-                Text = BRALEVO.Helpers.Core.ValueOrDefault(DataAccessBL.ExecuteScalar(SQL), "", True, True, True, True, False, True, True, Nothing, Nothing).ToString
+                Text = BRALEVO.Helpers.Core.ValueOrDefault(DataAccessBL.ExecuteScalar(SQL), "").ToString
                 BreadCrumbString = Prefix & Text.ToString() & Suffix & Seperator & BreadCrumbString
             End If
         Loop
