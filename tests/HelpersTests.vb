@@ -239,7 +239,7 @@ Public Class HelpersTests
         Dim london As New Geography.GeoLocationPoint(51.5074, -0.1278), paris As New Geography.GeoLocationPoint(48.8566, 2.3522)
         Assert.That(Geography.GeoHelper.CalculateDistanceUsingHaversine(london, paris, "K"c), [Is].EqualTo(344).Within(2))
         Dim aarhus As New Geography.GeoLocationPoint(56.4331, 10.0)
-        Assert.That(Geography.GeoHelper.CalculateDistance1(aarhus, New Geography.GeoLocationPoint(56.4331, 10.0), "K"c), [Is].EqualTo(0), "one point twice")
+        Assert.That(Geography.GeoHelper.CalculateDistanceUsingSphericalLawOfCosines(aarhus, New Geography.GeoLocationPoint(56.4331, 10.0), "K"c), [Is].EqualTo(0), "one point twice")
         Assert.That(Geography.GeoHelper.IsGeoLocationValid("91", "0"), [Is].False)
     End Sub
 

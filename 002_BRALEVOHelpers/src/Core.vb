@@ -987,11 +987,11 @@ Public Module Core
         If File.Exists(path) Then
             Dim objFileInfo As New FileInfo(path)
 
-            Dim objImageFileSize As Long = objFileInfo.Length
+            Dim objFileSize As Long = objFileInfo.Length
 
             Using objFileStream As FileStream = New FileStream(path, FileMode.Open, FileAccess.Read)
                 Using objBinaryReader As BinaryReader = New BinaryReader(objFileStream)
-                    returnValue = objBinaryReader.ReadBytes(objImageFileSize)
+                    returnValue = objBinaryReader.ReadBytes(objFileSize)
                 End Using
             End Using
         End If

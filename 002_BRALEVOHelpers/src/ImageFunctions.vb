@@ -213,11 +213,6 @@ Public Module ImageFunctions
         g.DrawImage(image, destinationX, destinationY, destWidth, destHeight)
         g.Dispose()
 
-        ' High Quality Setting ulitilze image encoding
-        Dim encondingJpeg = ImageCodecInfo.GetImageEncoders()
-        Dim jpegParameter As New EncoderParameters(1)
-        jpegParameter.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, 100L)
-
         Return destinationImage
 
     End Function

@@ -6,7 +6,7 @@ Public Class ConnectionSettingUpdater
     Public Property Password As String
     Private ParserSettings As BRALEVO.Helpers.ConnectionStringParserSettings
 
-    Private Shared ConnectionFieldInfo As System.Reflection.FieldInfo = If(GetType(System.Configuration.ConfigurationElement).GetField("_bReadOnly", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance), GetType(System.Configuration.ConfigurationElement).GetField("readOnly", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance))
+    Private Shared ReadOnlyFieldInfo As System.Reflection.FieldInfo = If(GetType(System.Configuration.ConfigurationElement).GetField("_bReadOnly", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance), GetType(System.Configuration.ConfigurationElement).GetField("readOnly", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance))
 
     Public Sub New(ParserSettings As BRALEVO.Helpers.ConnectionStringParserSettings, LoginName As String, Password As String)
         Me.ParserSettings = ParserSettings
@@ -41,7 +41,7 @@ Public Class ConnectionSettingUpdater
     Public Function UpdateConnection(conn As System.Configuration.ConnectionStringSettings) As System.Configuration.ConnectionStringSettings
         Dim newConnString As String = UpdateConnectionString(conn.ConnectionString)
 
-        ConnectionFieldInfo.SetValue(conn, False)
+        ReadOnlyFieldInfo.SetValue(conn, False)
         conn.ConnectionString = newConnString
 
         Return conn

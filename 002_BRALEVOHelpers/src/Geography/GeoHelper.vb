@@ -53,7 +53,7 @@ Public Module GeoHelper
         Return d
 
     End Function
-    Public Function CalculateDistance1(ByVal FromPoint As GeoLocationPoint, ByVal ToPoint As GeoLocationPoint, Optional ByVal unit As Char = "M") As Double
+    Public Function CalculateDistanceUsingSphericalLawOfCosines(ByVal FromPoint As GeoLocationPoint, ByVal ToPoint As GeoLocationPoint, Optional ByVal unit As Char = "M") As Double
         '  formula used in this approach  
         '
         ' :::   This routine calculates the distance between two points (given the     :::
