@@ -262,6 +262,11 @@ Public Class HelpersTests
         Dim messages = IO.Directory.GetFiles(IO.Directory.GetDirectories(root).Single, "*.msg").OrderBy(Function(f) f).Select(AddressOf IO.File.ReadAllText).ToList
         Assert.That(messages.Count, [Is].EqualTo(2))
         Assert.That(messages(1), Does.StartWith("Label: new order").And.Contain("<string>order 2</string>"))
+        Using audit = MSMQ.CreateMessageQueue(".\private$\audit", Messaging.QueueAccessMode.SendAndReceive, "Audit log")
+            Assert.That(audit.Label, [Is].EqualTo("Audit log"), "the label given when the queue is made")
+            MSMQ.Send(".\private$\audit", "login", "user 1")
+            Assert.That(audit.Label, [Is].EqualTo("Audit log"), "a send keeps the queue's label")
+        End Using
     End Sub
 
     <Test>

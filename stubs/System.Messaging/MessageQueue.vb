@@ -40,7 +40,16 @@ Namespace System.Messaging
 
         Private ReadOnly _folder As String
 
+        ' The label is the queue's own: kept in its folder, so every handle of the queue reads it.
         Public Property Label As String
+            Get
+                Dim name = IO.Path.Combine(_folder, "label.txt")
+                Return If(File.Exists(name), File.ReadAllText(name), "")
+            End Get
+            Set(value As String)
+                File.WriteAllText(IO.Path.Combine(_folder, "label.txt"), value)
+            End Set
+        End Property
         Public Property Formatter As XmlMessageFormatter
         Public ReadOnly Property AccessMode As QueueAccessMode
 
